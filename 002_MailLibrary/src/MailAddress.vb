@@ -48,6 +48,14 @@ Public Class MailAddress
         End If
     End Sub
 
+    ''' <summary>
+    ''' Lets the header parser build a checked System.Net.Mail.MailAddress, which throws on an
+    ''' empty or malformed address, and store it as this library's own MailAddress.
+    ''' </summary>
+    Public Shared Widening Operator CType(ByVal address As System.Net.Mail.MailAddress) As MailAddress
+        Return New MailAddress(address.Address, address.DisplayName)
+    End Operator
+
 End Class
 
 ''' <summary>

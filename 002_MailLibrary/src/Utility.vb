@@ -611,7 +611,7 @@ Friend Class Utility
                         i = i + 1
                     Else
                         ReDim Preserve bResult(nResultIndex)
-                        bResult(nResultIndex) = Convert.ToByte(Integer.Parse(cListtoConvert(i + 1).ToString & cListtoConvert(i + 2).ToString, Globalization.NumberStyles.HexNumber))
+                        bResult(nResultIndex) = Convert.ToByte(Integer.Parse(cListtoConvert(i + 1).ToString & cListtoConvert(i + 2).ToString, System.Globalization.NumberStyles.HexNumber))
                         nResultIndex = nResultIndex + 1
                         i = i + 2
                     End If
