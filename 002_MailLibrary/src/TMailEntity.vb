@@ -279,9 +279,9 @@ Friend Class TMailEntity
                 ''添加最后一部分
                 If intEnd = -1 AndAlso intStart > -1 Then
                     ' After the last marker, the rest is kept only if more than two bytes
-                    ' follow it. The "--" that ends a closing marker such as the one appended
-                    ' in the constructor is therefore dropped.
-                    If intStart + bytBoundary.Length + 2 < byts.Length Then
+                    ' follow it and they do not start with "--". A closing marker's "--", with
+                    ' the line feeds after it in a nested part, is therefore dropped.
+                    If intStart + bytBoundary.Length + 2 < byts.Length AndAlso Not (byts(intStart + bytBoundary.Length) = 45 AndAlso byts(intStart + bytBoundary.Length + 1) = 45) Then
                         Dim bytsTmp(byts.Length - (intStart + bytBoundary.Length) - 1) As Byte
                         Array.Copy(byts, intStart + bytBoundary.Length, bytsTmp, 0, byts.Length - (intStart + bytBoundary.Length))
                         clthead.Add(bytsTmp)
