@@ -1,0 +1,50 @@
+Public Class POP3Tests
+    <Fact>
+    Public Sub Session_CountsSizesAndFindsMessages()
+        Dim ids As String() = Mailbox.Fill(2)
+        Dim pop As New POP3("localhost", Mailbox.Pop3Port, Mailbox.User, Mailbox.Password, False)
+        Dim connections As Integer = 0
+        pop.onConnected = Sub() connections += 1
+        Dim progress As New List(Of Integer())
+        AddHandler pop.RecivingEmail, Sub(received, total, subject) progress.Add({received, total})
+
+        pop.Test()
+        pop.Connect()
+        Assert.Equal(2, connections)
+        Assert.Equal(2, pop.GetNumberOfMessages())
+        Dim size As Integer = CInt(New FileInfo(Directory.GetFiles(Path.Combine(Mailbox.Maildir, "cur"), ids(1) & "*").Single()).Length)
+        Assert.Equal(size, pop.GetMsgSize(2))
+        Assert.True(pop.IsMessageIDExist(ids(1)))
+        Assert.False(pop.IsMessageIDExist("no.such.id"))
+
+        pop.ReConnect()
+        Assert.Equal(3, connections)
+        Dim raw As String = Text.Encoding.ASCII.GetString(pop.GetNewMessage(ids(1)))
+        Assert.Contains("Subject: Message 2", raw)
+        Assert.Equal(size, progress.Single()(1))
+        Assert.True(progress.Single()(0) > size)
+        pop.Disconnect()
+    End Sub
+
+    <Fact>
+    Public Sub Halt_StopsOneSession_HaltAll_StopsEverySessionUntilStartAll()
+        Mailbox.Fill(1)
+        Dim halted As POP3 = Mailbox.Connect()
+        Dim other As POP3 = Mailbox.Connect()
+
+        halted.Halt()
+        Assert.Throws(Of MandatoryStopIOException)(Function() halted.GetNumberOfMessages())
+        Assert.Equal(1, other.GetNumberOfMessages())
+
+        POP3.HaltAll()
+        Try
+            Assert.Throws(Of MandatoryStopIOException)(Function() other.GetNumberOfMessages())
+        Finally
+            POP3.StartAll()
+        End Try
+        Assert.Equal(1, other.GetNumberOfMessages())
+        Assert.Throws(Of MandatoryStopIOException)(Function() halted.GetNumberOfMessages())
+        other.Disconnect()
+        halted.Disconnect()
+    End Sub
+End Class
