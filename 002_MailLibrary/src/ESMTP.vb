@@ -284,6 +284,29 @@ Public Class ESMTP
         Return "=?UTF-8?B?" & Convert.ToBase64String(Encoding.UTF8.GetBytes(strText)) & "?="
     End Function
 
+    ''' <summary>
+    ''' "name" &lt;address&gt;, the name as an encoded word; just &lt;address&gt; without a name.
+    ''' </summary>
+    Private Shared Function NamedAddress(ByVal strName As String, ByVal strAddress As String) As String
+        Return If(strName = "", "", """" & EncodeWord(strName) & """ ") & "<" & strAddress & ">"
+    End Function
+
+    ''' <summary>
+    ''' The header value for a list of addresses, each with the name at its position in strNames;
+    ''' empty entries are skipped.
+    ''' </summary>
+    Private Shared Function AddressList(ByVal strNames As String, ByVal strAddresses As String) As String
+        Dim arrNames As String() = SplitList(strNames)
+        Dim arrAddresses As String() = SplitList(strAddresses)
+        Dim lstAddresses As New List(Of String)
+        For i As Integer = 0 To arrAddresses.Length - 1
+            If arrAddresses(i).Trim <> "" Then
+                lstAddresses.Add(NamedAddress(If(i < arrNames.Length, arrNames(i).Trim, ""), arrAddresses(i).Trim))
+            End If
+        Next
+        Return String.Join(", ", lstAddresses)
+    End Function
+
     Private Shared Function NewBoundary() As String
         Return "----=_Part_" & Guid.NewGuid().ToString("N")
     End Function
@@ -316,25 +339,11 @@ Public Class ESMTP
         Dim strAlternative As String = NewBoundary()
 
         sb.Append("Date: " & DateTime.UtcNow.ToString("r") & vbCrLf)
-        sb.Append("From: " & If(_strFromName = "", "", """" & EncodeWord(_strFromName) & """ ") & "<" & _strFromAddress & ">" & vbCrLf)
-        Dim arrToName As String() = SplitList(_strToName)
-        Dim arrToAddress As String() = SplitList(_strToAddress)
-        Dim lstTo As New List(Of String)
-        For i As Integer = 0 To arrToAddress.Length - 1
-            If arrToAddress(i).Trim <> "" Then
-                Dim strName As String = If(i < arrToName.Length, arrToName(i).Trim, "")
-                lstTo.Add(If(strName = "", "", """" & EncodeWord(strName) & """ ") & "<" & arrToAddress(i).Trim & ">")
-            End If
-        Next
-        sb.Append("To: " & String.Join(", ", lstTo) & vbCrLf)
-        Dim lstCC As New List(Of String)
-        For Each strAddress As String In SplitList(_strCC)
-            If strAddress.Trim <> "" Then
-                lstCC.Add("<" & strAddress.Trim & ">")
-            End If
-        Next
-        If lstCC.Count > 0 Then
-            sb.Append("Cc: " & String.Join(", ", lstCC) & vbCrLf)
+        sb.Append("From: " & NamedAddress(_strFromName, _strFromAddress) & vbCrLf)
+        sb.Append("To: " & AddressList(_strToName, _strToAddress) & vbCrLf)
+        Dim strCC As String = AddressList("", _strCC)
+        If strCC <> "" Then
+            sb.Append("Cc: " & strCC & vbCrLf)
         End If
         sb.Append("Subject: " & EncodeWord(_strSubject) & vbCrLf)
         If Not String.IsNullOrEmpty(_strMailMessageID) Then
