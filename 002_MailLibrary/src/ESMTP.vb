@@ -227,9 +227,9 @@ Public Class ESMTP
             End If
             SendCommand(ns, "MAIL FROM:<" & _strFromAddress & ">", "250")
             For Each strAddress As String In SplitList(_strToAddress & ";" & _strCC & ";" & _strBCC)
-                If strAddress <> "" Then
+                If strAddress.Trim <> "" Then
                     ' 250 or 251 (forwarded) accept the recipient.
-                    SendCommand(ns, "RCPT TO:<" & strAddress & ">", "25")
+                    SendCommand(ns, "RCPT TO:<" & strAddress.Trim & ">", "25")
                 End If
             Next
             SendCommand(ns, "DATA", "354")

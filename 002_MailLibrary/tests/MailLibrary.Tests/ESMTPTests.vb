@@ -1,7 +1,7 @@
 Public Class ESMTPTests
     Private Shared Function NewSender(ByVal password As String) As ESMTP
         Return New ESMTP(False) With {.ESMTPServer = "localhost", .Port = Mailbox.SmtpPort, .MailServerUserName = Mailbox.User, .MailServerPassWord = password,
-                                      .FromName = "Sender", .FromAddress = "tester@localhost", .ToName = "Anna", .ToAddress = "anna@example.com,;bob@example.com;",
+                                      .FromName = "Sender", .FromAddress = "tester@localhost", .ToName = "Anna", .ToAddress = "anna@example.com, ;bob@example.com;",
                                       .Subject = "Receipt", .Body = "text", .HTMLBody = "<p>html</p>"}
     End Function
 
