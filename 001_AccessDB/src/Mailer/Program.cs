@@ -288,10 +288,9 @@ namespace Mailer
             }
             catch (Exception e)
             {
-                // Writes to the raw args[1] without turning "|TECBlank|" back into spaces. If
-                // there are no arguments at all, this line throws again and the exception is not
-                // caught.
-                StreamWriter sw4 = File.CreateText(StringList[1] + @"\Status.txt");   //写状态信息文件
+                // Writes to args[1] with "|TECBlank|" turned back into spaces, as each task does.
+                // If there is no args[1], this line throws again and the exception is not caught.
+                StreamWriter sw4 = File.CreateText(StringList[1].Replace("|TECBlank|", " ") + @"\Status.txt");   //写状态信息文件
                 sw4.WriteLine("Error:" + e.Message);
                 sw4.Close();
                 System.Windows.Forms.Application.Exit();

@@ -204,6 +204,12 @@ namespace Mailer.Tests
             Assert.StartsWith("Error:", Run("SendingEmail", folder, "false", "localhost", SmtpPort, User, "wrong",
                 "Null", "tester@localhost", "Null", "tester@localhost", "Null", "Null", "Refused",
                 Path.Combine(folder, "body.txt"), Path.Combine(folder, "body.html"), "id3@localhost", "Null", "Null"));
+
+            string spaced = Path.Combine(folder, "with space");
+            Directory.CreateDirectory(spaced);
+            using (Process mailer = StartMailer(folder, "FetchingEmail", spaced.Replace(" ", "|TECBlank|"), "false", "localhost", Pop3Port, User, "wrong", "Null", "false"))
+                Assert.True(mailer.WaitForExit(60000));
+            Assert.StartsWith("Error:", File.ReadAllLines(Path.Combine(spaced, "Status.txt"))[0]);
         }
 
         [Fact]
