@@ -2,7 +2,8 @@
 // not part of the product. It holds only what ConnDbForAcccess calls and hands the work on to
 // SQLite through Microsoft.Data.Sqlite: the connection string's Data Source names the database
 // file, the rest of a Jet connection string is ignored, and an error that the database reports
-// surfaces as OleDbException.
+// surfaces as OleDbException. As with the real provider, Open throws on a connection that is
+// already open.
 using System.Data.Common;
 using Microsoft.Data.Sqlite;
 
@@ -27,6 +28,8 @@ namespace System.Data.OleDb
 
         public void Open()
         {
+            if (Sqlite.State == ConnectionState.Open)
+                throw new InvalidOperationException("The connection is already open.");
             try
             {
                 Sqlite.Open();

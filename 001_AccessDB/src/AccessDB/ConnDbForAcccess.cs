@@ -37,41 +37,45 @@ namespace AccessDB
         }
 
         /// <summary>
-        /// Returns the number of rows affected, or 0 when an OleDbException happens; other
-        /// exceptions are passed on and can leave the connection open.
+        /// Returns the number of rows affected. An OleDbException closes the connection and is
+        /// passed on; other exceptions are passed on and can leave the connection open.
         /// </summary>
         public long ExecuteNonQuery(string SQLString)
         {
-            long val = 0;
             try
             {
                 Connection.Open();
                 OleDbCommand cmd = new OleDbCommand(SQLString, Connection);
                 int temp = cmd.ExecuteNonQuery();
-                val = temp;
                 Connection.Close();
                 return (temp);
             }
             catch (OleDbException)
             {
                 Connection.Close();
-                return (val);
+                throw;
             }
         }
 
         /// <summary>
-        /// Fills a new DataSet and returns its first table; an exception after Open leaves the
-        /// connection open.
+        /// Fills a new DataSet and returns its first table; the connection is closed even when
+        /// the fill throws.
         /// </summary>
         public DataTable ExecuteQuery(string strSQL)
         {
             Connection.Open();
-            DataSet objDataSet = new DataSet();
-            OleDbDataAdapter myCommand = new OleDbDataAdapter(strSQL, Connection);
-            myCommand.Fill(objDataSet, "objDataSet");
-            DataTable newDataTable = objDataSet.Tables[0];
-            Connection.Close();
-            return newDataTable;
+            try
+            {
+                DataSet objDataSet = new DataSet();
+                OleDbDataAdapter myCommand = new OleDbDataAdapter(strSQL, Connection);
+                myCommand.Fill(objDataSet, "objDataSet");
+                DataTable newDataTable = objDataSet.Tables[0];
+                return newDataTable;
+            }
+            finally
+            {
+                Connection.Close();
+            }
         }
     }
 }

@@ -1,5 +1,6 @@
 using System;
 using System.Data;
+using System.Data.OleDb;
 using System.IO;
 using System.Linq;
 using AccessDB;
@@ -33,10 +34,11 @@ namespace AccessDB.Tests
         }
 
         [Fact]
-        public void StatementOnMissingTable_ReturnsZero_AndTheNextCallStillWorks()
+        public void StatementOrQueryOnMissingTable_Throws_AndTheNextCallStillWorks()
         {
-            Assert.Equal(0, db.ExecuteNonQuery("INSERT INTO Missing (Name) VALUES ('Anna')"));
+            Assert.Throws<OleDbException>(() => db.ExecuteNonQuery("INSERT INTO Missing (Name) VALUES ('Anna')"));
             Assert.Equal(1, db.ExecuteNonQuery("INSERT INTO Contact (Name, Age) VALUES ('Carl', 25)"));
+            Assert.Throws<OleDbException>(() => db.ExecuteQuery("SELECT Name FROM Missing"));
             Assert.Single(db.ExecuteQuery("SELECT Name FROM Contact").Rows);
         }
     }
