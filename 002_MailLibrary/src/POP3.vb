@@ -410,9 +410,11 @@ Public Class POP3
         ' FileMode.Create overwrites an existing file.
         Dim fs As New FileStream(strFileName, System.IO.FileMode.Create, System.IO.FileAccess.Write)
 
-        fs.Write(mBytes, 0, mBytes.Length)
-
-        fs.Close()
+        Try
+            fs.Write(mBytes, 0, mBytes.Length)
+        Finally
+            fs.Close()
+        End Try
     End Sub
 
     Private Function GetNewMessageID(ByVal nIndex As Integer) As String
@@ -430,11 +432,12 @@ Public Class POP3
             If msgNo > msgCount Then
                 Return strNewMsgID
             End If
-            strCmd = "uidl " & nIndex.ToString
+            strCmd = "uidl " & msgNo.ToString
             WriteLineToStream(ns, strCmd)
             strResult = ReadLineFromStream(ns)
             arrResult = strResult.Split(" ")
-            strNewMsgID = arrResult(1)
+            ' A single UIDL reply "+OK 2 abc" gives "abc".
+            strNewMsgID = arrResult(2)
         Catch ex As Exception
             Throw ex
         End Try
@@ -529,6 +532,10 @@ Public Class POP3
                 ' The new upper bound Length-6 keeps Length-5 bytes and drops the 5-byte
                 ' marker, so 1000 bytes become 995. This assumes the marker ends the data.
                 ReDim Preserve retVal(retVal.Length - 6)
+                ' Undoes the dot-stuffing of every line, then drops the "+OK" status line.
+                ' ISO-8859-1 turns each byte into one character and back, so 8-bit data is kept.
+                Dim strRaw As String = Text.Encoding.GetEncoding(28591).GetString(retVal).Replace(vbCrLf & "..", vbCrLf & ".")
+                retVal = Text.Encoding.GetEncoding(28591).GetBytes(strRaw.Substring(strRaw.IndexOf(vbLf) + 1))
             End If
         Catch ex As ReadNothingIOException
             Throw New Exception("与服务器的连接出现异常")
@@ -604,7 +611,7 @@ Public Class POP3
         End If
         ReadBytesFromStream = Utility.ReadBytesFromStream(nwstream, num)
     End Function
-    Private Shared bytData As Byte() = Nothing
+    Private bytData As Byte() = Nothing
     Private Sub ReadBytesStream(ByVal param1 As Integer, ByVal nwstream As Stream, ByVal num As Integer)
         If IsPopStoped Then
             bytData = Nothing

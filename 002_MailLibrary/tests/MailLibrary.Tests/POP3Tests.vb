@@ -20,10 +20,28 @@ Public Class POP3Tests
         pop.ReConnect()
         Assert.Equal(3, connections)
         Dim raw As String = Text.Encoding.ASCII.GetString(pop.GetNewMessage(ids(1)))
-        Assert.Contains("Subject: Message 2", raw)
+        Assert.StartsWith("From: sender@example.com" & vbCrLf & "Subject: Message 2", raw)
         Assert.Equal(size, progress.Single()(1))
         Assert.True(progress.Single()(0) > size)
         pop.Disconnect()
+    End Sub
+
+    <Fact>
+    Public Sub TwoSessionsOnTwoThreads_EachGetTheirOwnMessage()
+        Dim ids As String() = Mailbox.Fill(2)
+        Dim texts As String() = {"A", "B"}.Select(Function(c) "Subject: " & c & vbCrLf & vbCrLf & String.Concat(Enumerable.Repeat(New String(c(0), 70) & vbCrLf, 3000))).ToArray()
+        For i As Integer = 0 To 1
+            IO.File.WriteAllText(Path.Combine(Mailbox.Maildir, "new", ids(i)), texts(i))
+        Next
+        Dim downloads As Threading.Tasks.Task(Of Byte())() = ids.Select(Function(id) Threading.Tasks.Task.Run(Function()
+                                                                                                                  Dim pop As POP3 = Mailbox.Connect()
+                                                                                                                  Dim raw As Byte() = pop.GetNewMessage(id)
+                                                                                                                  pop.Disconnect()
+                                                                                                                  Return raw
+                                                                                                              End Function)).ToArray()
+        For i As Integer = 0 To 1
+            Assert.Equal(texts(i).TrimEnd(), Text.Encoding.ASCII.GetString(downloads(i).Result))
+        Next
     End Sub
 
     <Fact>
