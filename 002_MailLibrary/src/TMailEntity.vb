@@ -128,6 +128,10 @@ Friend Class TMailEntity
                         Dim strTmp As String = String.Empty
                         Dim children As New List(Of Tuple(Of String, String, Int32, Byte()))
                         For i As Int32 = 0 To cltBytes.Count - 1
+                            ' A part without its own Content-Type starts with no type or boundary, not
+                            ' with the ones of the part before it.
+                            strContentTypeVal = String.Empty
+                            strBoundaryNext = String.Empty
                             ''先去掉空行，再取邮件头
                             strTmp = System.Text.Encoding.GetEncoding("gb2312").GetString(cltBytes(i))
                             reg = New System.Text.RegularExpressions.Regex("^Content-Type:(.+\n)", System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Multiline)

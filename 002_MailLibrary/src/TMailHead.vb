@@ -331,9 +331,9 @@ Class TMailHead
 
             Try
                 If _Charset.Trim <> "" Then
-                    ' The result of Utility.TecEncoding for the detected charset replaces the text
-                    ' that every later pattern searches.
-                    tempStrHead = Utility.TecEncoding(_Charset, bytesCharset)
+                    ' The result of Utility.TecEncoding for the detected charset, with the same
+                    ' appended line feed, replaces the text that every later pattern searches.
+                    tempStrHead = Utility.TecEncoding(_Charset, bytesCharset) & vbLf
                 End If
 
             Catch ex As Exception
@@ -686,9 +686,8 @@ ok:
                     ' fails.
                     tempString = subjectString.Substring(8)
                     subjectString = subjectString.Substring(subjectString.IndexOf("Subject:", StringComparison.CurrentCultureIgnoreCase) + "Subject:".Length, subjectString.Length - (subjectString.IndexOf("Subject:", StringComparison.CurrentCultureIgnoreCase) + "Subject:".Length))
-                    ' Underscores become spaces after decoding, and the last Subject match is
-                    ' kept.
-                    _Subject = Utility.Decode(subjectString).Replace("_", " ")
+                    ' The last Subject match is kept.
+                    _Subject = Utility.Decode(subjectString)
                 Next
             Catch ex As Exception
                 _Subject = tempString

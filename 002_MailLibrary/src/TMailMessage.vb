@@ -223,9 +223,7 @@ Public Class TMailMessage
             InReplyTo = MEntity.TMailHead.InReplyTo
             _To = MEntity.TMailHead.To
             _CC = MEntity.TMailHead.Cc
-            ' Every underscore becomes a space, including underscores that were literal in the
-            ' subject.
-            _strSubject = MEntity.TMailHead.Subject.Replace("_", " ")
+            _strSubject = MEntity.TMailHead.Subject
             _strMessageFromName = MEntity.TMailHead.FromName
             _From = MEntity.TMailHead.FromAddress
             DispositionNotificationTo = MEntity.TMailHead.DispositionNotificationTo
@@ -515,7 +513,8 @@ Public Class TMailMessage
         a.Name = strName & ".eml"
         a.FileName = strName & ".eml"
 
-        a.FileBody = System.Text.Encoding.ASCII.GetBytes(seg.SegmentBody)
+        ' Encoded back with the charset the segment was read with, so 8-bit text is kept.
+        a.FileBody = If(seg.Charset = "", System.Text.Encoding.Default, System.Text.Encoding.GetEncoding(seg.Charset)).GetBytes(seg.SegmentBody)
 
         _arrAttments(_arrAttments.Length - 1) = a
     End Sub
@@ -546,7 +545,7 @@ Public Class TMailMessage
 
         a.Name = strName
         a.FileName = strName
-        a.FileBody = System.Text.Encoding.ASCII.GetBytes(seg.SegmentBody)
+        a.FileBody = If(seg.Charset = "", System.Text.Encoding.Default, System.Text.Encoding.GetEncoding(seg.Charset)).GetBytes(seg.SegmentBody)
 
         _arrAttments(_arrAttments.Length - 1) = a
     End Sub

@@ -253,7 +253,7 @@ Friend Class TMailSegment
                 Else
                     mchKey = regKey2.Match(strHead)
                     If mchKey.Value.Trim <> "" Then
-                        strKey = mchKey.Groups(1).Value & mchKey.Groups(2).Value & mchKey.Groups(4).Value
+                        strKey = mchKey.Groups(1).Value & String.Concat(mchKey.Groups(2).Captures.Cast(Of Capture)().Select(Function(c) c.Value)) & mchKey.Groups(4).Value
                         strKey = strKey.Trim(";"c).Trim.Trim(Chr(34)).Trim
                         _Name = Utility.Decode(strKey).Trim
                     Else
@@ -351,7 +351,7 @@ Friend Class TMailSegment
 
                     mchKey = regKey2.Match(strHead)
                     If mchKey.Value.Trim <> "" Then
-                        strKey = mchKey.Groups(1).Value & mchKey.Groups(2).Value & mchKey.Groups(4).Value
+                        strKey = mchKey.Groups(1).Value & String.Concat(mchKey.Groups(2).Captures.Cast(Of Capture)().Select(Function(c) c.Value)) & mchKey.Groups(4).Value
                         strKey = strKey.Trim(";"c).Trim.Trim(Chr(34)).Trim
                         _FileName = Utility.Decode(strKey).Trim
                     Else

@@ -535,7 +535,8 @@ Friend Class Utility
             strlower = strEncodetype.ToLower.ToString
             If strlower = "quoted-printable" OrElse strlower = "q" Then
                 If strValue.Length > 0 Then
-                    vByte = DecodeQP(strValue)
+                    ' In the "q" encoding of header words, "_" stands for a space.
+                    vByte = DecodeQP(If(strlower = "q", strValue.Replace("_", " "), strValue))
                 End If
             ElseIf strlower = "base64" OrElse strlower = "b" Then
                 If strValue.Length > 0 Then
@@ -741,9 +742,12 @@ Friend Class Utility
 
                 If _decStart.Length >= 4 Then
                     Dim _codetype As String = _decStart(2)
+                    ' Plain text before the first encoded word, such as "Re: ", is kept.
+                    Dim _prefix As String = _decStart(0).TrimEnd("="c).Trim()
+                    If _prefix <> "" Then strUnDec = strUnDec & _prefix & " "
 
-                    ' Any type starting with "b" is base64. Every other type, including "Q",
-                    ' is decoded as quoted-printable.
+                    ' Any type starting with "b" is base64. Every other type is decoded as
+                    ' "Q", quoted-printable with "_" for a space.
                     If _codetype.StartsWith("b", StringComparison.CurrentCultureIgnoreCase) Then
                         If _decStart(3) <> "" Then
                             ReDim Preserve strBase64Array(strBase64Array.Length)
@@ -785,7 +789,7 @@ Friend Class Utility
 
         Dim strRightDec As String = String.Empty
         If toDecodeString.Length > 0 Then
-            strRightDec = DecodeMail(strQPCharset, "quoted-printable", toDecodeString)
+            strRightDec = DecodeMail(strQPCharset, "q", toDecodeString)
         End If
 
         Dim strLeft As String = String.Empty

@@ -39,4 +39,15 @@ Public Class ParseTests
         Assert.StartsWith("Reporting-MTA: dns; mail.example.com", Text.Encoding.ASCII.GetString(message.TMailAttachments(0).FileBody))
         Assert.EndsWith(vbLf & vbLf & "Original text.", Text.Encoding.ASCII.GetString(message.TMailAttachments(1).FileBody))
     End Sub
+
+    <Fact>
+    Public Sub FoldedNamesEncodedSubjectAndPartsWithoutType_AreKept()
+        Dim message As TMailMessage = Parse("Parts.eml")
+        Assert.Equal("Re: report_v2 café menu", message.Subject)
+        Assert.Equal("Text part.Plain part.", message.Body)
+        Dim attachment As TMailAttachment = message.TMailAttachments(0)
+        Assert.Equal({"abc.bin", "abc.dat"}, {attachment.Name, attachment.FileName})
+        Assert.Equal(New Byte() {0, 1, 2}, attachment.FileBody)
+        Assert.Equal("Subject: Grüße" & vbLf & "From: other@example.com" & vbLf & vbLf & "Schöne Grüße.", Text.Encoding.UTF8.GetString(message.TMailAttachments(1).FileBody))
+    End Sub
 End Class
