@@ -397,9 +397,8 @@ Friend Class Utility
             socket.ReceiveTimeout = 30000
             socket.SendTimeout = 30000
             socket.Connect(ipaddress(0), port)
-            ' The NetworkStream does not own the socket, so closing the stream leaves the
-            ' socket open.
-            networkStream = New NetworkStream(socket)
+            ' The NetworkStream owns the socket, so closing the stream closes the socket too.
+            networkStream = New NetworkStream(socket, True)
         Catch ex As Exception
             Throw ex
         End Try
@@ -446,7 +445,7 @@ Friend Class Utility
                 Throw New Exception("主机：" + hostNameOrAddress + " 端口：" + port.ToString + "，连接超时")
             End If
 
-            networkStream = New NetworkStream(socket)
+            networkStream = New NetworkStream(socket, True)
         Catch ex As Exception
             Throw ex
         End Try

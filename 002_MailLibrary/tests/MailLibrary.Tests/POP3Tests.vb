@@ -45,6 +45,25 @@ Public Class POP3Tests
     End Sub
 
     <Fact>
+    Public Sub Disconnect_ClosesTheConnection()
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim server As Threading.Tasks.Task(Of String) = Threading.Tasks.Task.Run(Function()
+                                                                                     Using client As Net.Sockets.TcpClient = listener.AcceptTcpClient()
+                                                                                         client.ReceiveTimeout = 10000
+                                                                                         Dim replies As Byte() = Text.Encoding.ASCII.GetBytes(String.Concat(Enumerable.Repeat("+OK" & vbCrLf, 3)))
+                                                                                         client.GetStream().Write(replies, 0, replies.Length)
+                                                                                         Return New StreamReader(client.GetStream()).ReadToEnd()
+                                                                                     End Using
+                                                                                 End Function)
+        Dim pop As New POP3("localhost", CType(listener.LocalEndpoint, Net.IPEndPoint).Port, Mailbox.User, Mailbox.Password, False)
+        pop.Connect()
+        pop.Disconnect()
+        Assert.Equal("user tester" & vbCrLf & "pass secret" & vbCrLf & "quit" & vbCrLf, server.Result)
+        listener.Stop()
+    End Sub
+
+    <Fact>
     Public Sub Halt_StopsOneSession_HaltAll_StopsEverySessionUntilStartAll()
         Mailbox.Fill(1)
         Dim halted As POP3 = Mailbox.Connect()
