@@ -63,26 +63,26 @@ Public Class MDNInfo
             ' Fields that never appear keep their initial values.
             For Each m As Match In regx.Matches(content)
 
-                If m.Groups(1).Value = "Reporting-UA" Then
+                If String.Equals(m.Groups(1).Value, "Reporting-UA", StringComparison.OrdinalIgnoreCase) Then
                     ' Only LF is removed. CR and the space after the colon stay in the value,
                     ' so "Reporting-UA: x" gives " x".
                     Me.ReportingUA = m.Groups(2).Value.Replace(vbLf, "")
-                ElseIf m.Groups(1).Value = "MDN-Gateway" Then
+                ElseIf String.Equals(m.Groups(1).Value, "MDN-Gateway", StringComparison.OrdinalIgnoreCase) Then
                     ' This value keeps its line feeds, unlike every other field.
                     Me.MDNGateway = m.Groups(2).Value
-                ElseIf m.Groups(1).Value = "Original-Recipient" Then
+                ElseIf String.Equals(m.Groups(1).Value, "Original-Recipient", StringComparison.OrdinalIgnoreCase) Then
                     Me.OriginalRecipient = New Address(m.Groups(2).Value.Replace(vbLf, ""))
-                ElseIf m.Groups(1).Value = "Final-Recipient" Then
+                ElseIf String.Equals(m.Groups(1).Value, "Final-Recipient", StringComparison.OrdinalIgnoreCase) Then
                     Me.FinalRecipient = New Address(m.Groups(2).Value.Replace(vbLf, ""))
-                ElseIf m.Groups(1).Value = "Original-Message-ID" Then
+                ElseIf String.Equals(m.Groups(1).Value, "Original-Message-ID", StringComparison.OrdinalIgnoreCase) Then
                     Me.OriginalMessageID = m.Groups(2).Value.Replace(vbLf, "")
-                ElseIf m.Groups(1).Value = "Disposition" Then
+                ElseIf String.Equals(m.Groups(1).Value, "Disposition", StringComparison.OrdinalIgnoreCase) Then
                     Me.Disposition = New Disposition(m.Groups(2).Value.Replace(vbLf, ""))
-                ElseIf m.Groups(1).Value = "Failure" Then
+                ElseIf String.Equals(m.Groups(1).Value, "Failure", StringComparison.OrdinalIgnoreCase) Then
                     Me.Failures = m.Groups(2).Value.Replace(vbLf, "")
-                ElseIf m.Groups(1).Value = "Error" Then
+                ElseIf String.Equals(m.Groups(1).Value, "Error", StringComparison.OrdinalIgnoreCase) Then
                     Me.Errors = m.Groups(2).Value.Replace(vbLf, "")
-                ElseIf m.Groups(1).Value = "Warning" Then
+                ElseIf String.Equals(m.Groups(1).Value, "Warning", StringComparison.OrdinalIgnoreCase) Then
                     Me.Warnings = m.Groups(2).Value.Replace(vbLf, "")
                 End If
 

@@ -591,7 +591,7 @@ ok:
                     Next
                 Next
             Catch ex As Exception
-                OriginDNT = tempString.Substring(3)
+                OriginDNT = tempString.Substring("Disposition-Notification-To:".Length)
             End Try
             Try
                 ' "(.*\n)" allows an empty first line, for an ID folded onto the next line.

@@ -51,7 +51,7 @@ Public Class TMailInlineRes
     End Property
     Public ReadOnly Property Size() As Integer
         Get
-            If (_b.Length > 0) Then
+            If _b IsNot Nothing AndAlso _b.Length > 0 Then
                 Return _b.Length
             End If
             Return 0

@@ -351,7 +351,7 @@ Public Class TMailMessage
                             Me._strHTMLBody += Utility.DecodeMail(mCharset, mTransferEncoding, tmpTMailSeg.SegmentBody)
                         Else
 
-                            Me._strBody += tmpTMailSeg.SegmentBody 'must add with decode.
+                            Me._strBody += Utility.DecodeMail(mCharset, mTransferEncoding, tmpTMailSeg.SegmentBody)
 
                         End If
 
@@ -587,18 +587,19 @@ Public Class TMailMessage
     End Sub
 #Region "Methods"
     ''' <summary>
-    ''' The header is the text before the first vbLf &amp; vbLf. If there is none, IndexOf returns
-    ''' -1 and Substring throws; the catch rethrows it. The regex also takes whitespace-led
-    ''' continuation lines. Whitespace-separated words are decoded one by one and joined with no
-    ''' separator, so "Subject: Hello world" yields "Helloworld". Multiple Subject headers are
-    ''' concatenated.
+    ''' The header is the text up to the first vbLf &amp; vbLf, with its first line feed; with no
+    ''' blank line it is empty. The regex also takes whitespace-led continuation lines.
+    ''' Whitespace-separated words are decoded one by one and joined with a space, while adjacent
+    ''' encoded words are joined directly, so "Subject: Hello world" yields "Hello world".
+    ''' Multiple Subject headers are concatenated.
     ''' </summary>
     Private Function funGetSubject(ByVal strMessage As String) As String
         Dim strSubject As String = String.Empty
+        Dim blnPrevEncoded As Boolean = False
         Try
 
             Dim SubjectRegex As New Regex("^Subject:(.+\n)(\s+.+\n)*", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
-            Dim strHead As String = strMessage.Substring(0, strMessage.IndexOf(vbLf & vbLf))
+            Dim strHead As String = strMessage.Substring(0, strMessage.IndexOf(vbLf & vbLf) + 1)
             Dim SubMatches As MatchCollection = SubjectRegex.Matches(strHead)
             Dim strSubject2 As String = String.Empty
             For Each m As Match In SubMatches
@@ -607,11 +608,14 @@ Public Class TMailMessage
                 strSubject2 = strSubject2.Substring(strSubject2.IndexOf("Subject:", StringComparison.CurrentCultureIgnoreCase) + "Subject:".Length, strSubject2.Length - (strSubject2.IndexOf("Subject:", StringComparison.CurrentCultureIgnoreCase) + "Subject:".Length))
                 Dim strSubject3() As String
                 For i As Integer = 1 To m.Groups.Count - 1
-                    strSubject3 = FoldSpaceRegex.Split((m.Groups(i).Value))
+                    strSubject3 = FoldSpaceRegex.Split(String.Concat(m.Groups(i).Captures.Cast(Of Capture)().Select(Function(c) c.Value)))
                     If (strSubject3 IsNot Nothing) Then
                         For index As Integer = 0 To strSubject3.Length - 1
                             If strSubject3(index).Trim <> String.Empty Then
+                                Dim blnEncoded As Boolean = strSubject3(index).Split("?"c).Length = 5
+                                If strSubject <> String.Empty AndAlso Not (blnEncoded AndAlso blnPrevEncoded) Then strSubject += " "
                                 strSubject += funGetDecodeText(strSubject3(index))
+                                blnPrevEncoded = blnEncoded
                             End If
                         Next
                     End If

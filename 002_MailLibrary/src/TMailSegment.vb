@@ -85,7 +85,7 @@ Friend Class TMailSegment
         Get
             Dim dta() As Byte = Nothing
             '如果Content-Disposition行指定附件形式為attachment才將該片段視為附件
-            If _ContentDisposition = "attachment" Then
+            If _ContentDisposition.ToLower().Trim() = "attachment" Then
                 dta = Utility.DecodeMail(_TransferEncoding, _SegmentBody)
             End If
             Return dta

@@ -318,6 +318,7 @@ Friend Class Utility
             ' Drops up to two trailing CR or LF bytes, so "OK" CR LF with delimiter 10 returns
             ' "OK". A delimiter other than CR or LF stays in the result.
             For i As Integer = 1 To 2
+                If listBytes.Count = 0 Then Exit For
                 Dim c As Byte = listBytes(listBytes.Count - 1)
 
                 If 10 = c OrElse 13 = c Then
@@ -508,7 +509,7 @@ Friend Class Utility
                 Return strValue
             End If
 
-            vByte = DecodeMail(strEncodetype, strValue)
+            vByte = DecodeMail(strlower, strValue)
             If vByte.Length > 0 Then
                 strValue = TecEncoding(strCharset, vByte)
             End If
@@ -1008,8 +1009,8 @@ Friend Class Utility
     ''' 顺序查找指定的一串字节
     ''' </summary>
     Friend Shared Function FindIndex(src() As Byte, tag() As Byte, start As Integer) As Integer
-        ' Same search as above for tags longer than one byte, beginning at start. start must
-        ' not exceed src.Length, or Array.IndexOf throws.
+        ' Same search as above, beginning at start. start must not exceed src.Length, or
+        ' Array.IndexOf throws.
         FindIndex = -1
 
         Try
@@ -1050,7 +1051,7 @@ Friend Class Utility
                     position = Array.IndexOf(src, tag(0), position) + 1
                 End While
             Else
-                Return Array.IndexOf(src, tag(0))
+                Return Array.IndexOf(src, tag(0), start)
             End If
         Catch ex As Exception
             Throw ex
