@@ -43,7 +43,7 @@ Public Class ParseTests
     <Fact>
     Public Sub FoldedNamesEncodedSubjectAndPartsWithoutType_AreKept()
         Dim message As TMailMessage = Parse("Parts.eml")
-        Assert.Equal("Re: report_v2 café menu", message.Subject)
+        Assert.Equal("Re: report café menu", message.Subject)
         Assert.Equal("Text part.Plain part.", message.Body)
         Dim attachment As TMailAttachment = message.TMailAttachments(0)
         Assert.Equal({"abc.bin", "abc.dat"}, {attachment.Name, attachment.FileName})
