@@ -41,10 +41,10 @@ namespace Mailer
                         // and turned back into a space here.
                         string fetchingFilePath = StringList[1].Replace("|TECBlank|", " ");
                         POP3 fetchingClient = new POP3(Convert.ToBoolean(StringList[2]));
-                        fetchingClient.POP3Server = Convert.ToString(StringList[3]);
+                        fetchingClient.POP3Server = StringList[3];
                         fetchingClient.POP3Port = Convert.ToInt16(StringList[4]);
-                        fetchingClient.MailServerUserName = Convert.ToString(StringList[5]);
-                        fetchingClient.MailServerPassWord = Convert.ToString(StringList[6]);
+                        fetchingClient.MailServerUserName = StringList[5];
+                        fetchingClient.MailServerPassWord = StringList[6];
                         // "Null" means no message was fetched before; Replace also strips "Null"
                         // from inside a real ID.
                         string currentMaxMessageID = StringList[7].Replace("Null", "");
@@ -62,29 +62,28 @@ namespace Mailer
                         }
 
                         List<string> mailIDList = fetchingClient.GetMessagesIDs();//获取MessageIDs
-                        int mailMaxIDstr = mailIDList.Count - 1;//记录最大的编号
+                        int lastFetchedIndex = mailIDList.Count - 1;//记录最大的编号
 
                         // Scans down from the last ID for the last message fetched before; if it
                         // is not found the loop ends at -1, so every message counts as new.
-                        while (mailMaxIDstr >= 0)
+                        while (lastFetchedIndex >= 0)
                         {
-                            string maxID = mailIDList[mailMaxIDstr];
-                            if (maxID == currentMaxMessageID)
+                            if (mailIDList[lastFetchedIndex] == currentMaxMessageID)
                                 break;
                             else
-                                mailMaxIDstr--;
+                                lastFetchedIndex--;
                         }
 
-                        //提取恰巧上次结束标志以后的,即新的邮件的起始标志,mailMaxIDstr加1才是起始位置
-                        int realIndex = mailMaxIDstr + 1;
+                        //提取恰巧上次结束标志以后的,即新的邮件的起始标志,lastFetchedIndex加1才是起始位置
+                        int firstNewIndex = lastFetchedIndex + 1;
                         
                         // Status line is "total;new", e.g. 10 IDs with the previous one at index 6
-                        // gives realIndex 7 and writes "10;3".
+                        // gives firstNewIndex 7 and writes "10;3".
                         StreamWriter sw2Index = File.CreateText(fetchingFilePath + @"\Status.txt");   //写状态信息文件
-                        sw2Index.WriteLine(Convert.ToString(mailIDList.Count) + ";" + Convert.ToString(mailIDList.Count - realIndex));
+                        sw2Index.WriteLine(Convert.ToString(mailIDList.Count) + ";" + Convert.ToString(mailIDList.Count - firstNewIndex));
                         sw2Index.Close();
 
-                        int index = realIndex;
+                        int index = firstNewIndex;
                         while (index < mailIDList.Count)
                         {
                             // The caller may overwrite Status.txt with "User Terminate!" between
@@ -129,10 +128,10 @@ namespace Mailer
                     case "DownloadingEmail":
                         string downloadingFilePath = StringList[1].Replace("|TECBlank|", " ");
                         POP3 downloadingClient = new POP3(Convert.ToBoolean(StringList[2]));
-                        downloadingClient.POP3Server = Convert.ToString(StringList[3]);
+                        downloadingClient.POP3Server = StringList[3];
                         downloadingClient.POP3Port = Convert.ToInt16(StringList[4]);
-                        downloadingClient.MailServerUserName = Convert.ToString(StringList[5]);
-                        downloadingClient.MailServerPassWord = Convert.ToString(StringList[6]); 
+                        downloadingClient.MailServerUserName = StringList[5];
+                        downloadingClient.MailServerPassWord = StringList[6]; 
                         string dueMessageID = StringList[7].Replace("Null", "");
                         bool mdnRequestOn1 = Convert.ToBoolean(StringList[8]);
                         downloadingClient.Connect();   //连接POP3服务器
@@ -149,17 +148,16 @@ namespace Mailer
                         List<string> mailIDList1 = downloadingClient.GetMessagesIDs();//获取MessageIDs
                         // Same backward search as in fetching, but here a miss (-1) is an error
                         // instead of meaning "download all".
-                        int mailMaxIDstr1 = mailIDList1.Count - 1;//记录最大的编号
-                        while (mailMaxIDstr1 >= 0)
+                        int dueIndex = mailIDList1.Count - 1;//记录最大的编号
+                        while (dueIndex >= 0)
                         {
-                            string maxID1 = mailIDList1[mailMaxIDstr1];
-                            if (maxID1 == dueMessageID)
+                            if (mailIDList1[dueIndex] == dueMessageID)
                                 break;
                             else
-                                mailMaxIDstr1--;
+                                dueIndex--;
                         }
 
-                        if (mailMaxIDstr1 == -1)
+                        if (dueIndex == -1)
                         {
                             downloadingClient.Disconnect();    //断开与POP3服务器的连接
                             StreamWriter sw = File.CreateText(downloadingFilePath + @"\Status.txt");   //写状态信息文件
@@ -189,66 +187,66 @@ namespace Mailer
 
                     case "SendingEmail":
                         string sendingFilePath = StringList[1].Replace("|TECBlank|", " ");
-                        ESMTP SmtpClient = new ESMTP(Convert.ToBoolean(StringList[2]));
-                        SmtpClient.ESMTPServer = Convert.ToString(StringList[3]);
-                        SmtpClient.Port = Convert.ToInt16(StringList[4]);
-                        SmtpClient.MailServerUserName = Convert.ToString(StringList[5]);
-                        SmtpClient.MailServerPassWord = Convert.ToString(StringList[6]);
+                        ESMTP sendingClient = new ESMTP(Convert.ToBoolean(StringList[2]));
+                        sendingClient.ESMTPServer = StringList[3];
+                        sendingClient.Port = Convert.ToInt16(StringList[4]);
+                        sendingClient.MailServerUserName = StringList[5];
+                        sendingClient.MailServerPassWord = StringList[6];
 
                         // Sender, recipients and subject use "Null" for an empty value; inside the
                         // lists a "Null" substring is removed as well.
                         if (StringList[7] != "Null")
-                            SmtpClient.FromName = StringList[7].Replace("|TECBlank|", " ");
+                            sendingClient.FromName = StringList[7].Replace("|TECBlank|", " ");
                         else
-                            SmtpClient.FromName = "";
+                            sendingClient.FromName = "";
 
                         if (StringList[8] != "Null")
-                            SmtpClient.FromAddress = StringList[8].Replace("|TECBlank|", " ");
+                            sendingClient.FromAddress = StringList[8].Replace("|TECBlank|", " ");
                         else
-                            SmtpClient.FromAddress = "";
+                            sendingClient.FromAddress = "";
 
                         if (StringList[9] != "Null")
-                            SmtpClient.ToName = StringList[9].Replace("|TECBlank|", " ");
+                            sendingClient.ToName = StringList[9].Replace("|TECBlank|", " ");
                         else
-                            SmtpClient.ToName = "";
+                            sendingClient.ToName = "";
 
                         if (StringList[10] != "Null")
-                            SmtpClient.ToAddress = StringList[10].Replace("Null","").Replace("|TECBlank|", " ");
+                            sendingClient.ToAddress = StringList[10].Replace("Null","").Replace("|TECBlank|", " ");
                         else
-                            SmtpClient.ToAddress = "";
+                            sendingClient.ToAddress = "";
 
                         if (StringList[11] != "Null")
-                            SmtpClient.CC = StringList[11].Replace("Null", "").Replace("|TECBlank|", " ");
+                            sendingClient.CC = StringList[11].Replace("Null", "").Replace("|TECBlank|", " ");
                         else
-                            SmtpClient.CC = "";
+                            sendingClient.CC = "";
 
                         if (StringList[12] != "Null")
-                            SmtpClient.BCC = StringList[12].Replace("Null", "").Replace("|TECBlank|", " ");
+                            sendingClient.BCC = StringList[12].Replace("Null", "").Replace("|TECBlank|", " ");
                         else
-                            SmtpClient.BCC = "";
+                            sendingClient.BCC = "";
 
                         if (StringList[13] != "Null")
-                            SmtpClient.Subject = StringList[13].Replace("Null", "").Replace("|TECBlank|", " ");
+                            sendingClient.Subject = StringList[13].Replace("Null", "").Replace("|TECBlank|", " ");
                         else
-                            SmtpClient.Subject = "";
+                            sendingClient.Subject = "";
 
                         // Body, HTML and message ID are used as given, with no "Null" or
                         // "|TECBlank|" mapping, so the two body paths must point to real files.
-                        SmtpClient.BodyFileName = StringList[14];
-                        SmtpClient.HtmlFileName = StringList[15];
-                        SmtpClient.MailMessageID = StringList[16];
+                        sendingClient.BodyFileName = StringList[14];
+                        sendingClient.HtmlFileName = StringList[15];
+                        sendingClient.MailMessageID = StringList[16];
                         // Sending never asks for a read receipt, whatever the caller sets.
-                        SmtpClient.MDNRequestOn = false;
+                        sendingClient.MDNRequestOn = false;
                         StreamWriter sw4 = File.CreateText(sendingFilePath + @"\Status.txt");   //写状态信息文件
-                        sw4.WriteLine("Sending:" + SmtpClient.Subject);
+                        sw4.WriteLine("Sending:" + sendingClient.Subject);
                         sw4.Close();
 
-                        StreamReader sr2 = new StreamReader(SmtpClient.BodyFileName, System.Text.Encoding.Default);  //读取email body
-                        SmtpClient.Body = sr2.ReadToEnd();
+                        StreamReader sr2 = new StreamReader(sendingClient.BodyFileName, System.Text.Encoding.Default);  //读取email body
+                        sendingClient.Body = sr2.ReadToEnd();
                         sr2.Close();
 
-                        StreamReader sr3 = new StreamReader(SmtpClient.HtmlFileName, System.Text.Encoding.Default);  //读取html body
-                        SmtpClient.HTMLBody = sr3.ReadToEnd();
+                        StreamReader sr3 = new StreamReader(sendingClient.HtmlFileName, System.Text.Encoding.Default);  //读取html body
+                        sendingClient.HTMLBody = sr3.ReadToEnd();
                         sr3.Close();
 
                         // Attachments are separated by '^' and read from the working folder; the
@@ -259,7 +257,7 @@ namespace Mailer
                             for (int j = 0; j < attachment.Count(); j++)
                             {
                                 string fileName = attachment[j].Replace("|TECBlank|", " ");
-                                SmtpClient.AddAttachmentList(sendingFilePath + @"\" + fileName, fileName);
+                                sendingClient.AddAttachmentList(sendingFilePath + @"\" + fileName, fileName);
                             }
                         }
                         if (StringList[18] != "Null")
@@ -274,10 +272,10 @@ namespace Mailer
                                 string[] item = attachment[j].Split('~');
                                 string fileName = item[0].Replace("|TECBlank|", " ");
                                 string resId = "RENRONIX_" + item[1].Replace("|TECBlank|", " ");
-                                SmtpClient.AddInlineResList(sendingFilePath + @"\" + fileName, fileName, resId);
+                                sendingClient.AddInlineResList(sendingFilePath + @"\" + fileName, fileName, resId);
                             }
                         }
-                        SmtpClient.Send();      //发信执行
+                        sendingClient.Send();      //发信执行
                         StreamWriter sw5 = File.CreateText(sendingFilePath + @"\Status.txt");   //写状态信息文件
                         sw5.WriteLine("Sent!");
                         sw5.Close();
