@@ -46,9 +46,9 @@ namespace AccessDB
             {
                 Connection.Open();
                 OleDbCommand cmd = new OleDbCommand(SQLString, Connection);
-                int temp = cmd.ExecuteNonQuery();
+                int rowsAffected = cmd.ExecuteNonQuery();
                 Connection.Close();
-                return (temp);
+                return rowsAffected;
             }
             catch (OleDbException)
             {
@@ -67,10 +67,9 @@ namespace AccessDB
             try
             {
                 DataSet objDataSet = new DataSet();
-                OleDbDataAdapter myCommand = new OleDbDataAdapter(strSQL, Connection);
-                myCommand.Fill(objDataSet, "objDataSet");
-                DataTable newDataTable = objDataSet.Tables[0];
-                return newDataTable;
+                OleDbDataAdapter adapter = new OleDbDataAdapter(strSQL, Connection);
+                adapter.Fill(objDataSet, "objDataSet");
+                return objDataSet.Tables[0];
             }
             finally
             {
