@@ -154,7 +154,6 @@ Public Class POP3
         Dim strCmd As String
 
         Try
-            Dim TcpClient As TcpClient = Nothing
             ns = Utility.CreateNetworkStream(_strPOP3Server, _intPOP3Port)
             If _blnUseSSL Then
                 ' False means disposing the SslStream also disposes the inner stream.
@@ -216,7 +215,6 @@ Public Class POP3
 
     End Sub
     Public Sub ReConnect()
-        Dim blnRecall As Boolean = False
         Try
             ' Disconnect swallows its own errors, so Connect always runs.
             Disconnect()
@@ -233,7 +231,7 @@ Public Class POP3
         Dim intSize As Integer = 0
         Dim strCmd As String
         Dim strResult As String
-        Dim arrSReuslt As String()
+        Dim arrResult As String()
         Try
 
             strCmd = "list " & index.ToString
@@ -241,9 +239,9 @@ Public Class POP3
             WriteLineToStream(ns, strCmd)
 
             strResult = ReadLineFromStream(ns)
-            arrSReuslt = strResult.Split(" ")
-            If Not arrSReuslt Is Nothing AndAlso arrSReuslt.Length > 1 Then
-                intSize = Convert.ToInt32(arrSReuslt(arrSReuslt.Length - 1))
+            arrResult = strResult.Split(" ")
+            If Not arrResult Is Nothing AndAlso arrResult.Length > 1 Then
+                intSize = Convert.ToInt32(arrResult(arrResult.Length - 1))
             End If
         Catch ex As Exception
             Throw ex
@@ -279,15 +277,15 @@ Public Class POP3
         Dim ret As Integer
         Dim strCmd As String
         Dim strResult As String
-        Dim arrSReuslt As String()
+        Dim arrResult As String()
         Try
 
             strCmd = "stat"
             WriteLineToStream(ns, strCmd)
             strResult = ReadLineFromStream(ns)
-            arrSReuslt = strResult.Split(" ")
+            arrResult = strResult.Split(" ")
             ' The STAT reply "+OK 5 12000" gives 5, the message count.
-            ret = Convert.ToInt32(arrSReuslt(1))
+            ret = Convert.ToInt32(arrResult(1))
         Catch ex As Exception
             Throw ex
         End Try
@@ -298,10 +296,7 @@ Public Class POP3
         Dim blnExist As Boolean = False
 
         Try
-            Dim intcount As Integer
             Dim DicMsgIDs As Dictionary(Of String, String)
-            Dim objid As Object
-            Dim intPOP3Index As Integer
             ' Fetches the full UIDL list on every call.
             DicMsgIDs = GetMessageIndex()
             blnExist = DicMsgIDs.ContainsKey(strMessageID)
@@ -317,13 +312,8 @@ Public Class POP3
 
             Dim intPOP3Index As Integer
             Dim DicMsgIDs As Dictionary(Of String, String)
-            Dim objid As Object
-            Dim intcount As Integer = 0 ' Variable to count the number of the message should download
-            'Declare a object MailMessage to contain the email
-            Dim MailMsg As TMailMessage = Nothing
 
             DicMsgIDs = GetMessageIndex()
-            intPOP3Index = 0
             ' Throws KeyNotFoundException when the id is not on the server.
             intPOP3Index = CInt(DicMsgIDs(strMessageID))
             _MsgSize = GetMsgSize(intPOP3Index)
@@ -449,8 +439,6 @@ Public Class POP3
             Dim strCmd As String
             Dim strResult As String
             Dim arrResult As String()
-            Dim msgCount As Integer
-            Dim msgNo As Integer
             strCmd = "uidl " & intIndex.ToString
             WriteLineToStream(ns, strCmd)
             strResult = ReadLineFromStream(ns)
@@ -470,27 +458,19 @@ Public Class POP3
     ''' <param name="MessageNumber">Index of the message (1 = First message) </param>
     ''' <returns>Raw message</returns>
     Private Function GetRawMessage(ByVal MessageNumber As Integer, ByVal strMessageID As String) As Byte()
-        Dim MailMsg As TMailMessage = Nothing
         Dim retVal As Byte() = New Byte() {}
         Try
 
             '' http://tahoe.lafs.org/ticket/874, also add the timeout code
-            Dim t As String = ""
             Dim t1 As String = ""
-            Dim m1 As TMailMessage = Nothing
-            Dim NumberofDownloaded As Integer = 0
-            ' \r\n.\r\n: reading from server is flow.
-            Dim eatNum As Integer = 0
             '' RETR ?
             Dim cmd As String = "retr " & MessageNumber.ToString
             Me.WriteLineToStream(Me.ns, cmd)
 
             Dim idx As Integer = -1
             Dim pos As Integer = 0
-            Dim e As Integer = 1
             Dim endPos As Integer = -1
-            Dim endLen As Integer = 0
-            Dim eatLen As Integer = 0
+            Dim searchStart As Integer = 0
             Dim tempBytes As [Byte]() = New [Byte]() {}
             Dim bytesLen As Integer = 0
 
@@ -518,14 +498,13 @@ Public Class POP3
                 ReDim Preserve retVal((retVal.Length - 1) + bytesLen)
                 System.Array.Copy(tempBytes, 0, retVal, pos, bytesLen)
                 RaiseEvent RecivingEmail(retVal.Length, _MsgSize, t1)
-                endLen = 0
                 ' The search starts 4 bytes before the old end, so a marker split across two
                 ' chunks is still found.
-                endLen = endPos - 4
-                If endLen < 0 Then
-                    endLen = 0
+                searchStart = endPos - 4
+                If searchStart < 0 Then
+                    searchStart = 0
                 End If
-                idx = Utility.FindIndex(retVal, New Byte() {&HD, &HA, 46, &HD, &HA}, endLen)
+                idx = Utility.FindIndex(retVal, New Byte() {&HD, &HA, 46, &HD, &HA}, searchStart)
             End While
             '' The output should delete the last '.\r\n'
             If retVal IsNot Nothing Then
@@ -561,28 +540,20 @@ Public Class POP3
     Private Shared POP3AllStopFlag As Short = 0
     Private POP3StopFlag As Short = 0
     Private Shared Sub HaltAllPop()
-        Dim pl As Object = POP3AllStopFlag
-        Thread.VolatileWrite(pl, 1)
-        POP3AllStopFlag = CType(pl, Short)
+        Thread.VolatileWrite(POP3AllStopFlag, 1S)
     End Sub
     Private Shared Sub StartAllPop()
-        Dim pl As Object = POP3AllStopFlag
-        Thread.VolatileWrite(pl, 0)
-        POP3AllStopFlag = CType(pl, Short)
+        Thread.VolatileWrite(POP3AllStopFlag, 0S)
     End Sub
     Private Sub HaltPOP()
-        Dim pl As Object = POP3StopFlag
-        Thread.VolatileWrite(pl, 1)
-        POP3StopFlag = CType(pl, Short)
+        Thread.VolatileWrite(POP3StopFlag, 1S)
     End Sub
     Private Sub StartPOP()
-        Dim pl As Object = POP3StopFlag
-        Thread.VolatileWrite(pl, 0)
-        POP3StopFlag = CType(pl, Short)
+        Thread.VolatileWrite(POP3StopFlag, 0S)
     End Sub
     Friend Function IsPopStoped() As Boolean
         ' True when this instance or all instances are halted.
-        Return If(1 = Thread.VolatileRead(POP3StopFlag) OrElse 1 = Thread.VolatileRead(POP3AllStopFlag), True, False)
+        Return 1 = Thread.VolatileRead(POP3StopFlag) OrElse 1 = Thread.VolatileRead(POP3AllStopFlag)
     End Function
 
     Private ns As System.IO.Stream
