@@ -45,7 +45,6 @@ Friend Class Utility
     Friend Shared _CharsetTemp As String = ""
 
     Public Shared Function DistinguishCharset(ByVal strCharset As String) As String
-        Dim strCharsetPub As String = ""
         Dim strCharsetList As String() = Nothing
         Dim strCharTemp As String = String.Empty
         ' When there is more than one comma-separated item, only the second is used; a single
@@ -290,27 +289,26 @@ Friend Class Utility
 
         Try
             Dim array(0) As Byte
-            Dim pos As Integer = 0
 
             Dim listBytes As List(Of Byte) = New List(Of Byte)()
-            Dim num1 As Integer = 0
-            Dim num2 As Integer = 0
+            Dim bytesRead As Integer = 0
+            Dim emptyReads As Integer = 0
 
             ' Reads one byte at a time, so nothing past the delimiter is taken from the
             ' stream. Up to 5 empty reads in a row, 100 ms apart, are tolerated, and any byte
             ' read resets the count.
             Do
-                num1 = nw.Read(array, 0, 1)
+                bytesRead = nw.Read(array, 0, 1)
 
-                If num1 = 0 Then
-                    If num2 = 5 Then
+                If bytesRead = 0 Then
+                    If emptyReads = 5 Then
                         Throw New ReadNothingIOException()
                     End If
 
-                    num2 += 1
+                    emptyReads += 1
                     Threading.Thread.Sleep(100)
                 Else
-                    num2 = 0
+                    emptyReads = 0
                     listBytes.Add(array(0))
                 End If
             Loop While array(0) <> ascii
@@ -342,8 +340,7 @@ Friend Class Utility
         Dim nwMsg As String = ""
 
         Try
-            Dim bytesArrayData() As Byte = New Byte(-1) {}
-            bytesArrayData = ReadFromStreamUntil(nw, 10)
+            Dim bytesArrayData() As Byte = ReadFromStreamUntil(nw, 10)
             ' Bytes are read as the system ANSI code page, not as the message charset.
             nwMsg = System.Text.Encoding.[Default].GetString(bytesArrayData)
         Catch ex As Exception
@@ -362,7 +359,7 @@ Friend Class Utility
             Dim msgBuffer As String = msg & vbCrLf
             ' ASCII encoding turns each non-ASCII character into "?", so commands must be
             ' plain ASCII. CRLF is appended here, so callers pass the line without it.
-            Dim byteArray() As Byte = Encoding.ASCII.GetBytes(msgBuffer.ToCharArray())
+            Dim byteArray() As Byte = Encoding.ASCII.GetBytes(msgBuffer)
             nw.Write(byteArray, 0, byteArray.Length)
         Catch ex As Exception
             Throw ex
@@ -427,20 +424,18 @@ Friend Class Utility
             socket.ReceiveTimeout = 30000
             socket.SendTimeout = 30000
 
-            Dim are As New Threading.AutoResetEvent(False)
-
-            are.Reset()
+            Dim connectedEvent As New Threading.AutoResetEvent(False)
 
             Dim connstate As ConnectState = New ConnectState()
 
-            connstate.evt = are
+            connstate.evt = connectedEvent
             connstate.socket = socket
 
             ' The event is set only when EndConnect succeeds. A refused connection is
             ' swallowed in the callback, so the caller sees the same 5-second timeout message
             ' as for a slow host.
-            Dim ar = socket.BeginConnect(ipaddress(0), port, New AsyncCallback(AddressOf asyncCallback), connstate)
-            Dim isset = are.WaitOne(5000, False)
+            socket.BeginConnect(ipaddress(0), port, New AsyncCallback(AddressOf ConnectCallback), connstate)
+            Dim isset = connectedEvent.WaitOne(5000, False)
 
             If Not isset Then
                 Throw New Exception("主机：" + hostNameOrAddress + " 端口：" + port.ToString + "，连接超时")
@@ -458,7 +453,7 @@ Friend Class Utility
     ''' Runs on a thread-pool thread once BeginConnect completes. An exception from EndConnect
     ''' is ignored and leaves the event unset.
     ''' </summary>
-    Friend Shared Sub asyncCallback(result As IAsyncResult)
+    Friend Shared Sub ConnectCallback(result As IAsyncResult)
         Dim evt As System.Threading.AutoResetEvent = Nothing
 
         Try
@@ -502,7 +497,7 @@ Friend Class Utility
                 strCharset = "gbk"
             End If
 
-            strlower = strEncodetype.Trim.ToLower.ToString
+            strlower = strEncodetype.Trim.ToLower
             ' Only these four types are decoded; any other type returns the text untouched. If
             ' decoding yields no bytes, the original encoded text is returned as well.
             If strlower <> "quoted-printable" AndAlso strlower <> "base64" AndAlso strlower <> "q" AndAlso strlower <> "b" Then
@@ -527,12 +522,12 @@ Friend Class Utility
     Friend Shared Function DecodeMail(strEncodetype As String, strValue As String) As Byte()
         Dim vByte() As Byte = New Byte(-1) {}
         Dim strlower As String
-        Dim misnow As Match
+        Dim mchInvalid As Match
         Dim strBase64 As String
-        Dim reg, Rerg As Regex
+        Dim regInvalid, regSpace As Regex
 
         Try
-            strlower = strEncodetype.ToLower.ToString
+            strlower = strEncodetype.ToLower
             If strlower = "quoted-printable" OrElse strlower = "q" Then
                 If strValue.Length > 0 Then
                     ' In the "q" encoding of header words, "_" stands for a space.
@@ -543,12 +538,12 @@ Friend Class Utility
                     ' Whitespace and line breaks are removed first. Then everything from the
                     ' first character outside the base64 alphabet, such as a trailing "?=", is
                     ' dropped before padding.
-                    Rerg = New Regex("[\r\n\s]+")
-                    strBase64 = Rerg.Replace(strValue, "")
-                    reg = New Regex("[^0-9a-zA-Z\+\/\=]{1,1}")
-                    misnow = reg.Match(strBase64)
-                    If misnow.Success Then
-                        strBase64 = strBase64.Substring(0, misnow.Index)
+                    regSpace = New Regex("[\r\n\s]+")
+                    strBase64 = regSpace.Replace(strValue, "")
+                    regInvalid = New Regex("[^0-9a-zA-Z\+\/\=]{1,1}")
+                    mchInvalid = regInvalid.Match(strBase64)
+                    If mchInvalid.Success Then
+                        strBase64 = strBase64.Substring(0, mchInvalid.Index)
                     End If
                     strBase64 = strBase64 & GetEqualsToBeAdded(strBase64.Length)
                     If strBase64.Length > 0 Then
@@ -580,7 +575,7 @@ Friend Class Utility
         ' "Hi".
         nAdd = 4 - len Mod 4
 
-        nAdd = CInt(IIf(nAdd = 4, 0, nAdd))
+        nAdd = If(nAdd = 4, 0, nAdd)
 
         strAdd = strAdd.PadLeft(nAdd, "="c)
 
@@ -828,13 +823,10 @@ Friend Class Utility
         ' Plain text comes first. Then come the Q and base64 groups, in the order their first
         ' piece appeared; both starts stay 999 when neither occurs. Whatever follows the last
         ' "?=" comes last.
-        Dim strTemp() As String
         If intQPStart < intBase64Start Then
-            strTemp = New String() {strReturn, strUnDec, strRightDec, strLeft, strPostEnding}
-            strReturn = String.Concat(strTemp)
+            strReturn = String.Concat(strReturn, strUnDec, strRightDec, strLeft, strPostEnding)
         Else
-            strTemp = New String() {strReturn, strUnDec, strLeft, strRightDec, strPostEnding}
-            strReturn = String.Concat(strTemp)
+            strReturn = String.Concat(strReturn, strUnDec, strLeft, strRightDec, strPostEnding)
         End If
 
         Return strReturn
@@ -900,18 +892,18 @@ Friend Class Utility
             Return bytSource
         End If
 
-        Dim bytByffer As Byte() = New Byte(bytSource.Length - 1) {}
+        Dim bytBuffer As Byte() = New Byte(bytSource.Length - 1) {}
 
         For i As Integer = 0 To bytSource.Length - 1
             If bytSource(i) <> bytASCII Then
-                bytByffer(nAdd) = bytSource(i)
+                bytBuffer(nAdd) = bytSource(i)
                 nAdd = nAdd + 1
             End If
         Next
 
         If nAdd > 0 Then
-            ReDim Preserve bytByffer(nAdd - 1)
-            Return bytByffer
+            ReDim Preserve bytBuffer(nAdd - 1)
+            Return bytBuffer
         End If
 
         Return bytSource
@@ -932,7 +924,6 @@ Friend Class Utility
         ' needed, and the buffer holds two bytes per character. If the conversion fails the
         ' count is 0 and the result is an empty string.
         If strCharset.ToLower.Contains("iso-2022-cn") Then
-            _nByts = 0
             _nByts = MultiByteToWideChar(50227, 0, byts, byts.Length, Nothing, 0)
             _byts = New Byte(_nByts * 2 - 1) {}
             _nByts = MultiByteToWideChar(50227, 0, byts, byts.Length, _byts, _byts.Length)
@@ -966,23 +957,23 @@ Friend Class Utility
                 Dim position As Integer = 0
                 While Array.IndexOf(src, tag(0), position) <> -1
 
-                    Dim indexTemp As Integer = 0
-                    Dim indexTem As Integer = position
+                    Dim indexFound As Integer = 0
+                    Dim searchFrom As Integer = position
                     Dim indexPrev As Integer = -1
 
                     For i As Integer = 0 To tag.Length - 1
-                        indexTemp = Array.IndexOf(src, tag(i), indexTem)
-                        If indexTemp = -1 Then
+                        indexFound = Array.IndexOf(src, tag(i), searchFrom)
+                        If indexFound = -1 Then
                             Return -1
                         End If
                         If i = 0 Then
-                            position = indexTemp
-                            indexTem = indexTemp + 1
-                            indexPrev = indexTemp
+                            position = indexFound
+                            searchFrom = indexFound + 1
+                            indexPrev = indexFound
                         Else
-                            If indexTemp - indexPrev = 1 Then
-                                indexTem = indexTemp + 1
-                                indexPrev = indexTemp
+                            If indexFound - indexPrev = 1 Then
+                                searchFrom = indexFound + 1
+                                indexPrev = indexFound
 
                                 If i = tag.Length - 1 Then
                                     Return position
@@ -1021,23 +1012,23 @@ Friend Class Utility
                 Dim position As Integer = start
                 While Array.IndexOf(src, tag(0), position) <> -1
 
-                    Dim indexTemp As Integer = 0
-                    Dim indexTem As Integer = position
+                    Dim indexFound As Integer = 0
+                    Dim searchFrom As Integer = position
                     Dim indexPrev As Integer = -1
 
                     For i As Integer = 0 To tag.Length - 1
-                        indexTemp = Array.IndexOf(src, tag(i), indexTem)
-                        If indexTemp = -1 Then
+                        indexFound = Array.IndexOf(src, tag(i), searchFrom)
+                        If indexFound = -1 Then
                             Return -1
                         End If
                         If i = 0 Then
-                            position = indexTemp
-                            indexTem = indexTemp + 1
-                            indexPrev = indexTemp
+                            position = indexFound
+                            searchFrom = indexFound + 1
+                            indexPrev = indexFound
                         Else
-                            If indexTemp - indexPrev = 1 Then
-                                indexTem = indexTemp + 1
-                                indexPrev = indexTemp
+                            If indexFound - indexPrev = 1 Then
+                                searchFrom = indexFound + 1
+                                indexPrev = indexFound
 
                                 If i = tag.Length - 1 Then
                                     Return position
