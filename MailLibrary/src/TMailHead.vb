@@ -293,10 +293,9 @@ Class TMailHead
             ' The copy, not _bytesHead, is what gets decoded and handed to Utility.TecEncoding.
             Dim bytesCharset As Byte() = New Byte(_bytesHead.Length - 1) {}
             _bytesHead.CopyTo(bytesCharset, 0)
-            ' ASCIIEncoding.Default is Encoding.Default, the system ANSI code page. This first
-            ' decoding only has to be good enough to find the charset, and is replaced below when
-            ' one is found.
-            tempStrHead = System.Text.ASCIIEncoding.Default.GetString(bytesCharset)
+            ' Encoding.Default is the system ANSI code page. This first decoding only has to be
+            ' good enough to find the charset, and is replaced below when one is found.
+            tempStrHead = Encoding.Default.GetString(bytesCharset)
             ' The appended line feed lets the last header line match the patterns that require a
             ' trailing "\n". Without it, an unterminated final line is missed.
             tempStrHead &= vbLf
@@ -369,7 +368,6 @@ Class TMailHead
                     Dim tempRecBack As String = String.Empty
                     ' The text after the first ";" is taken as the date.
                     tempRecBack = tempString.Substring(pos + 1).Trim()    'get All contain after ;
-                    pos1 = 0
                     pos1 = tempRecBack.IndexOf("(")
                     ' With no "(", pos1 is Length + 1, so the Substring below keeps the whole
                     ' string: a length of 20 gives Substring(0, 20). When "(" is found, the
@@ -467,7 +465,7 @@ ok:
                 tempString = String.Empty
                 regex = New Regex("^To:(.+\n)(\s+.+\n)*", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
                 mc = regex.Matches(tempStrHead)
-                Dim str As String = String.Empty
+                Dim strTo As String = String.Empty
                 Dim displayName As String = String.Empty
                 Dim mailAddress As String = String.Empty
                 For Each m In mc
@@ -476,7 +474,7 @@ ok:
                     If m.Value.IndexOf("Undisclosed-Recipient", StringComparison.CurrentCultureIgnoreCase) < 0 Then
                         tempString = tempString & m.Value.Trim.Trim(vbLf)
                         ' Entries are split on every comma.
-                        Dim toParts As String() = m.Value.Substring("To:".Length).Split(Char.Parse(","))
+                        Dim toParts As String() = m.Value.Substring("To:".Length).Split(","c)
                         For i As Integer = 0 To toParts.Length - 1
                             mailAddress = toParts(i).Trim(vbLf).Trim
                             If Not mailAddress = String.Empty Then
@@ -487,27 +485,27 @@ ok:
 
                                 If mailAddress.IndexOf("<") > -1 Then
                                     displayName = mailAddress.Substring(0, mailAddress.IndexOf("<"))
-                                    displayName = displayName.Trim.Trim(Char.Parse("""")).Trim(Char.Parse("'")).Trim
+                                    displayName = displayName.Trim.Trim(""""c).Trim("'"c).Trim
 
                                     displayName = Utility.Decode(displayName)
                                     ' The address keeps its angle brackets when passed to
                                     ' MailAddress.
-                                    str = mailAddress.Substring(mailAddress.IndexOf("<"), (mailAddress.IndexOf(">") - mailAddress.IndexOf("<") + 1))
+                                    strTo = mailAddress.Substring(mailAddress.IndexOf("<"), (mailAddress.IndexOf(">") - mailAddress.IndexOf("<") + 1))
                                 Else
                                     If mailAddress.IndexOf("@") > -1 Then
                                         displayName = String.Empty
-                                        str = mailAddress
+                                        strTo = mailAddress
                                     Else
-                                        displayName = mailAddress.Trim.Trim(Char.Parse("""")).Trim(Char.Parse("'")).Trim
+                                        displayName = mailAddress.Trim.Trim(""""c).Trim("'"c).Trim
                                         displayName = Utility.Decode(displayName)
                                         ' An entry without "@" gets an empty address, which
                                         ' MailAddress rejects. The Catch then ends processing, and
                                         ' entries already added stay in _To.
-                                        str = String.Empty
+                                        strTo = String.Empty
                                     End If
                                 End If
 
-                                _To.Add(New System.Net.Mail.MailAddress(str.Trim, displayName.Trim().Replace("_"c, " "c)))
+                                _To.Add(New System.Net.Mail.MailAddress(strTo.Trim, displayName.Trim().Replace("_"c, " "c)))
                             End If
                         Next
                     Else
@@ -528,7 +526,7 @@ ok:
                 mc = regex.Matches(tempStrHead)
                 For Each m In mc
                     tempString = tempString & m.Value.Trim.Trim(vbLf)
-                    Dim ccParts As String() = m.Value.Substring("Cc:".Length).Split(Char.Parse(","))
+                    Dim ccParts As String() = m.Value.Substring("Cc:".Length).Split(","c)
                     For i As Integer = 0 To ccParts.Length - 1
                         mailCCAddress = ccParts(i).Trim(vbLf).Trim
                         If mailCCAddress <> "" Then
@@ -537,7 +535,7 @@ ok:
                                 mailCCAddress = mailCCAddress.TrimEnd(">"c)
                             End If
                             If mailCCAddress.IndexOf("<") > -1 Then
-                                displayCCName = mailCCAddress.Substring(0, mailCCAddress.IndexOf("<")).Trim.Trim(Char.Parse("""")).Trim(Char.Parse("'"))
+                                displayCCName = mailCCAddress.Substring(0, mailCCAddress.IndexOf("<")).Trim.Trim(""""c).Trim("'"c)
                                 displayCCName = Utility.Decode(displayCCName)
                                 strCC = mailCCAddress.Substring(mailCCAddress.IndexOf("<"), (mailCCAddress.IndexOf(">") - mailCCAddress.IndexOf("<") + 1))
                             Else
@@ -568,7 +566,7 @@ ok:
                 End If
                 For Each m In mc
                     tempString = tempString & m.Value.Trim.Trim(vbLf)
-                    Dim dntParts As String() = m.Value.Substring("Disposition-Notification-To:".Length).Split(Char.Parse(","))
+                    Dim dntParts As String() = m.Value.Substring("Disposition-Notification-To:".Length).Split(","c)
                     For i As Integer = 0 To dntParts.Length - 1
                         mailDNTAddress = dntParts(i).Trim(vbLf).Trim
                         If mailDNTAddress <> "" Then
@@ -577,7 +575,7 @@ ok:
                                 mailDNTAddress = mailDNTAddress.TrimEnd(">"c)
                             End If
                             If mailDNTAddress.IndexOf("<") > -1 Then
-                                displayDNTName = mailDNTAddress.Substring(0, mailDNTAddress.IndexOf("<")).Trim.Trim(Char.Parse("""")).Trim(Char.Parse("'"))
+                                displayDNTName = mailDNTAddress.Substring(0, mailDNTAddress.IndexOf("<")).Trim.Trim(""""c).Trim("'"c)
                                 displayDNTName = Utility.Decode(displayDNTName)
                                 strDNT = mailDNTAddress.Substring(mailDNTAddress.IndexOf("<"), (mailDNTAddress.IndexOf(">") - mailDNTAddress.IndexOf("<") + 1))
                             Else
@@ -644,7 +642,7 @@ ok:
                     tempString = tempString & m.Value.Substring("References:".Length)
                     ' Split on commas and then on line feeds, so each folded line becomes its own
                     ' entry.
-                    Dim sReference As String() = m.Value.Substring("References:".Length).Split(Char.Parse(","))
+                    Dim sReference As String() = m.Value.Substring("References:".Length).Split(","c)
                     For i As Integer = 0 To sReference.Length - 1
                         Dim strReference As String() = sReference(i).Trim(ControlChars.Lf).Trim.Split(ControlChars.Lf)
                         For j As Integer = 0 To strReference.Length - 1
@@ -674,13 +672,8 @@ ok:
                 regex = New Regex("^Subject:(.*\n)(\s+.+\n)*", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
                 mc = regex.Matches(tempStrHead)
                 _Subject = String.Empty
-                Dim subject As String = ""
-                Dim sujectName As String = ""
-                Dim subjectCharset As String = ""
-                Dim mySubjectTemp As String() = New String() {}
                 Dim subjectString As String = String.Empty
                 For Each m In mc
-                    Dim myRegex As Regex = New Regex("\s+", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
                     subjectString = m.Value.Trim(ControlChars.Lf).Trim
                     ' 8 is the length of "Subject:". This raw value replaces _Subject if decoding
                     ' fails.
