@@ -10,7 +10,7 @@ Public Class TMailMessage
     Private MEntity As TMailEntity = Nothing 'Mail Entity
     Private _strBoundary As String = ""
 
-    Private _arrAttments As TMailAttachment()
+    Private _arrAttachments As TMailAttachment()
 
     Private _To As New MailAddressCollection
     Private _CC As New MailAddressCollection
@@ -118,17 +118,17 @@ Public Class TMailMessage
 
     Public ReadOnly Property AttachmentCount As Integer
         Get
-            If (_arrAttments Is Nothing) Then
+            If (_arrAttachments Is Nothing) Then
                 Return 0
             End If
 
-            Return _arrAttments.Length
+            Return _arrAttachments.Length
 
         End Get
     End Property
     Public ReadOnly Property TMailAttachments As TMailAttachment()
         Get
-            Return _arrAttments
+            Return _arrAttachments
         End Get
     End Property
 
@@ -230,10 +230,6 @@ Public Class TMailMessage
 
             '得到邮件的主体
             Dim tmpTMailSeg As TMailSegment = Nothing
-            Dim a As TMailAttachment = Nothing
-            Dim k As TMailInlineRes = Nothing
-            Dim bHasHaveAtta As Boolean = False
-            Dim bIsInBody As Boolean = True
 
             ' With no segments both bodies stay empty. The attachment and inline arrays stay
             ' Nothing, so both counts report 0.
@@ -259,8 +255,6 @@ Public Class TMailMessage
 
                 For Each o As Object In MEntity.CltTMailSeg
                     tmpTMailSeg = o
-                    bHasHaveAtta = False
-                    bIsInBody = False
 
                     ' UseHead segments take disposition, names and content type from the top-level
                     ' header. They take its transfer encoding only when they have none of their
@@ -329,7 +323,6 @@ Public Class TMailMessage
                         Dim mContentType As String = tmpTMailSeg.ContentType
                         Dim mCharset As String = tmpTMailSeg.Charset
                         Dim mTransferEncoding As String = tmpTMailSeg.TransferEncoding
-                        Dim mSegmentBody As String = tmpTMailSeg.SegmentBody
                         If mContentType = String.Empty Then
                             mContentType = MEntity.TMailHead.ContentType
                         End If
@@ -393,10 +386,10 @@ Public Class TMailMessage
     ''' and that exception leaves the constructor.
     ''' </summary>
     Private Sub AddAttToAttachments(ByVal seg As TMailSegment)
-        If (_arrAttments Is Nothing) Then
-            ReDim _arrAttments(0)
+        If (_arrAttachments Is Nothing) Then
+            ReDim _arrAttachments(0)
         Else
-            ReDim Preserve _arrAttments(_arrAttments.Length)
+            ReDim Preserve _arrAttachments(_arrAttachments.Length)
         End If
 
         Dim a As New TMailAttachment
@@ -408,7 +401,6 @@ Public Class TMailMessage
         a.FileBody = seg.SegmentBodyAtt
 
         If (a.FileBody Is Nothing) Then
-            strCharset = ""
             If (seg.Charset = "") Then
                 strCharset = "gb2312"
             Else
@@ -437,7 +429,7 @@ Public Class TMailMessage
                 a.FileBody = bodybytes.ToArray
             End If
         End If
-        _arrAttments(_arrAttments.Length - 1) = a
+        _arrAttachments(_arrAttachments.Length - 1) = a
     End Sub
     ''' <summary>
     ''' Same one-slot growth and the same charset fallback as AddAttToAttachments, but the bytes
@@ -459,7 +451,6 @@ Public Class TMailMessage
         InlineRes.FileBody = seg.SegmentBodyInline
 
         If (InlineRes.FileBody Is Nothing) Then
-            strCharset = ""
             If (seg.Charset = "") Then
                 strCharset = "gb2312"
             Else
@@ -477,10 +468,10 @@ Public Class TMailMessage
     ''' attachments with identical names.
     ''' </summary>
     Private Sub addDeliveryStatusToAtts(ByVal seg As TMailSegment)
-        If (_arrAttments Is Nothing) Then
-            ReDim _arrAttments(0)
+        If (_arrAttachments Is Nothing) Then
+            ReDim _arrAttachments(0)
         Else
-            ReDim Preserve _arrAttments(_arrAttments.Length)
+            ReDim Preserve _arrAttachments(_arrAttachments.Length)
         End If
 
         Dim a As New TMailAttachment
@@ -490,13 +481,13 @@ Public Class TMailMessage
 
         a.FileBody = System.Text.Encoding.ASCII.GetBytes(seg.SegmentBody)
 
-        _arrAttments(_arrAttments.Length - 1) = a
+        _arrAttachments(_arrAttachments.Length - 1) = a
     End Sub
     Private Sub addMessageRFC822ToAtts(ByVal seg As TMailSegment)
-        If (_arrAttments Is Nothing) Then
-            ReDim _arrAttments(0)
+        If (_arrAttachments Is Nothing) Then
+            ReDim _arrAttachments(0)
         Else
-            ReDim Preserve _arrAttments(_arrAttments.Length)
+            ReDim Preserve _arrAttachments(_arrAttachments.Length)
         End If
 
         Dim a As New TMailAttachment
@@ -516,13 +507,13 @@ Public Class TMailMessage
         ' Encoded back with the charset the segment was read with, so 8-bit text is kept.
         a.FileBody = If(seg.Charset = "", System.Text.Encoding.Default, System.Text.Encoding.GetEncoding(seg.Charset)).GetBytes(seg.SegmentBody)
 
-        _arrAttments(_arrAttments.Length - 1) = a
+        _arrAttachments(_arrAttachments.Length - 1) = a
     End Sub
     Private Sub addTextRFC822ToAtts(ByVal seg As TMailSegment)
-        If (_arrAttments Is Nothing) Then
-            ReDim _arrAttments(0)
+        If (_arrAttachments Is Nothing) Then
+            ReDim _arrAttachments(0)
         Else
-            ReDim Preserve _arrAttments(_arrAttments.Length)
+            ReDim Preserve _arrAttachments(_arrAttachments.Length)
         End If
 
         Dim a As New TMailAttachment
@@ -547,14 +538,14 @@ Public Class TMailMessage
         a.FileName = strName
         a.FileBody = If(seg.Charset = "", System.Text.Encoding.Default, System.Text.Encoding.GetEncoding(seg.Charset)).GetBytes(seg.SegmentBody)
 
-        _arrAttments(_arrAttments.Length - 1) = a
+        _arrAttachments(_arrAttachments.Length - 1) = a
     End Sub
 
     Private Sub addImageToAtts(ByVal seg As TMailSegment)
-        If (_arrAttments Is Nothing) Then
-            ReDim _arrAttments(0)
+        If (_arrAttachments Is Nothing) Then
+            ReDim _arrAttachments(0)
         Else
-            ReDim Preserve _arrAttments(_arrAttments.Length)
+            ReDim Preserve _arrAttachments(_arrAttachments.Length)
         End If
 
         Dim a As New TMailAttachment
@@ -581,7 +572,7 @@ Public Class TMailMessage
 
         a.FileBody = Utility.DecodeMail(encoding, seg.SegmentBody)
 
-        _arrAttments(_arrAttments.Length - 1) = a
+        _arrAttachments(_arrAttachments.Length - 1) = a
     End Sub
     Private Sub revision()
     End Sub
@@ -601,20 +592,17 @@ Public Class TMailMessage
             Dim SubjectRegex As New Regex("^Subject:(.+\n)(\s+.+\n)*", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
             Dim strHead As String = strMessage.Substring(0, strMessage.IndexOf(vbLf & vbLf) + 1)
             Dim SubMatches As MatchCollection = SubjectRegex.Matches(strHead)
-            Dim strSubject2 As String = String.Empty
             For Each m As Match In SubMatches
                 Dim FoldSpaceRegex As New Regex("\s+", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
-                strSubject2 = m.Value.Trim(vbLf).Trim
-                strSubject2 = strSubject2.Substring(strSubject2.IndexOf("Subject:", StringComparison.CurrentCultureIgnoreCase) + "Subject:".Length, strSubject2.Length - (strSubject2.IndexOf("Subject:", StringComparison.CurrentCultureIgnoreCase) + "Subject:".Length))
-                Dim strSubject3() As String
+                Dim strWords() As String
                 For i As Integer = 1 To m.Groups.Count - 1
-                    strSubject3 = FoldSpaceRegex.Split(String.Concat(m.Groups(i).Captures.Cast(Of Capture)().Select(Function(c) c.Value)))
-                    If (strSubject3 IsNot Nothing) Then
-                        For index As Integer = 0 To strSubject3.Length - 1
-                            If strSubject3(index).Trim <> String.Empty Then
-                                Dim blnEncoded As Boolean = strSubject3(index).Split("?"c).Length = 5
+                    strWords = FoldSpaceRegex.Split(String.Concat(m.Groups(i).Captures.Cast(Of Capture)().Select(Function(c) c.Value)))
+                    If (strWords IsNot Nothing) Then
+                        For index As Integer = 0 To strWords.Length - 1
+                            If strWords(index).Trim <> String.Empty Then
+                                Dim blnEncoded As Boolean = strWords(index).Split("?"c).Length = 5
                                 If strSubject <> String.Empty AndAlso Not (blnEncoded AndAlso blnPrevEncoded) Then strSubject += " "
-                                strSubject += funGetDecodeText(strSubject3(index))
+                                strSubject += funGetDecodeText(strWords(index))
                                 blnPrevEncoded = blnEncoded
                             End If
                         Next
@@ -649,11 +637,9 @@ Public Class TMailMessage
     ''' charset, encoding and text. Anything else is returned unchanged.
     ''' </summary>
     Private Function funGetDecodeText(ByVal strValue As String) As String
-        Dim strHead As String = strValue
-        Dim strHead2() As String
-        strHead2 = strHead.Split(New Char() {"?"c})
-        If strHead2.Length = 5 Then
-            Return (Utility.DecodeMail(strHead2(1), strHead2(2), strHead2(3)))
+        Dim strParts() As String = strValue.Split(New Char() {"?"c})
+        If strParts.Length = 5 Then
+            Return (Utility.DecodeMail(strParts(1), strParts(2), strParts(3)))
 
         Else
             Return strValue
