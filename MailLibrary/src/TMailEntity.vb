@@ -59,8 +59,6 @@ Friend Class TMailEntity
                 Dim strBoundary As String
                 '分隔符的字节数组 BoundaryLevel1
                 Dim bytsBoundary() As Byte
-                '查找分隔符的索引
-                Dim IndexBoundary As Int32
 
                 '按照分隔符的分隔规则，分隔符的长度开始是 2 比正常的少2
                 Dim intStartPos As Int32 = 0
@@ -118,7 +116,6 @@ Friend Class TMailEntity
                     Dim strContentTypeVal As String = String.Empty
                     Dim sIndex As Int32 = Nothing
                     Dim fIndex As Int32 = Nothing
-                    Dim strChar As String = Nothing
                     Dim strBoundaryNext As String = String.Empty
 
                     Dim cltBytes As List(Of Byte())
@@ -158,13 +155,12 @@ Friend Class TMailEntity
                                     If fIndex = -1 Then
                                         fIndex = mth.Value.Length
                                     End If
-                                    strChar = mth.Value.Substring(sIndex + "Content-Type:".Length, fIndex - (sIndex + "Content-Type:".Length))
-                                    strContentTypeVal = strChar.Trim
+                                    strContentTypeVal = mth.Value.Substring(sIndex + "Content-Type:".Length, fIndex - (sIndex + "Content-Type:".Length)).Trim
                                 End If
                                 ''读 BoundaryLevel2 的内容，作为 boundary 传入下一层处理
                                 reg = New System.Text.RegularExpressions.Regex("boundary=(.+)\n", System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Multiline)
                                 mth = reg.Match(sHead)
-                                strBoundaryNext = mth.Groups(1).Value.Trim(CChar(vbLf)).Trim()
+                                strBoundaryNext = mth.Groups(1).Value.Trim(ControlChars.Lf).Trim()
                                 ' A quoted boundary followed by parameters is cut at the first
                                 ' ';', then the quotes are removed: "b1"; x=y gives b1.
                                 If strBoundaryNext.IndexOf(""";") > -1 Then
@@ -222,21 +218,17 @@ Friend Class TMailEntity
         Return dst
     End Function
     Private Sub AddSegToCollection(ByVal clt As Collection, ByVal seg() As Byte, ByVal blnHead As Boolean)
-        Dim reg As System.Text.RegularExpressions.Regex
-        Dim mth As System.Text.RegularExpressions.Match
-        Dim TMailSegmentClass As TMailSegment
+        Dim mailSegment As TMailSegment
         Try
-            reg = Nothing
-            mth = Nothing
-            TMailSegmentClass = New TMailSegment(seg, blnHead, _TMailHead.Charset)
+            mailSegment = New TMailSegment(seg, blnHead, _TMailHead.Charset)
             ' Parsing counts as successful only if the header and every segment succeeded.
-            _Successed = _Successed AndAlso TMailSegmentClass.Successed
+            _Successed = _Successed AndAlso mailSegment.Successed
             ' Dictionary.Add throws when a key is already present from the header or an
             ' earlier segment, which ends parsing.
-            For Each kv As KeyValuePair(Of String, String) In TMailSegmentClass.ErrorMsg
+            For Each kv As KeyValuePair(Of String, String) In mailSegment.ErrorMsg
                 _ErrorMsg.Add(kv.Key, kv.Value)
             Next
-            _CltTMailSeg.Add(TMailSegmentClass)
+            _CltTMailSeg.Add(mailSegment)
         Catch ex As System.Exception
             Throw ex
         End Try
@@ -250,7 +242,7 @@ Friend Class TMailEntity
     ''' <remarks></remarks>
     Private Function SplitByBoundary(ByVal strBoundary As String, ByVal byts() As Byte) As List(Of Byte())
 
-        Dim clthead As New List(Of Byte())
+        Dim cltParts As New List(Of Byte())
         Dim bytBoundary() As Byte
         Dim intStart As Int32
         Dim intEnd As Int32
@@ -265,7 +257,7 @@ Friend Class TMailEntity
                 ' With no marker in the data the list is empty, so the caller adds no
                 ' segments.
                 If intStart = -1 Then
-                    Return clthead
+                    Return cltParts
                 End If
                 ' Each part is the bytes between one marker and the next. The marker itself is
                 ' excluded, and anything before the first marker is discarded.
@@ -274,7 +266,7 @@ Friend Class TMailEntity
                 While intEnd <> -1
                     Dim bytsTmp(intEnd - (intStart + bytBoundary.Length) - 1) As Byte
                     Array.Copy(byts, intStart + bytBoundary.Length, bytsTmp, 0, intEnd - (intStart + bytBoundary.Length))
-                    clthead.Add(bytsTmp)
+                    cltParts.Add(bytsTmp)
                     '将结束位置给开始位置，查找下一个元素
                     intStart = intEnd
                     intEnd = Utility.FindIndex(byts, bytBoundary, intStart + bytBoundary.Length)
@@ -288,7 +280,7 @@ Friend Class TMailEntity
                     If intStart + bytBoundary.Length + 2 < byts.Length AndAlso Not (byts(intStart + bytBoundary.Length) = 45 AndAlso byts(intStart + bytBoundary.Length + 1) = 45) Then
                         Dim bytsTmp(byts.Length - (intStart + bytBoundary.Length) - 1) As Byte
                         Array.Copy(byts, intStart + bytBoundary.Length, bytsTmp, 0, byts.Length - (intStart + bytBoundary.Length))
-                        clthead.Add(bytsTmp)
+                        cltParts.Add(bytsTmp)
                     End If
                 End If
             End If
@@ -296,7 +288,7 @@ Friend Class TMailEntity
         Catch ex As System.Exception
             Throw ex
         End Try
-        Return clthead
+        Return cltParts
     End Function
     ''' <summary>
     ''' 表示解析成功或者失败
