@@ -139,17 +139,17 @@ Friend Class TMailSegment
         Dim strKey As String = String.Empty
         Dim regKey As Regex = Nothing
         Dim mchKey As Match = Nothing
-        Dim strT As String = ""
+        Dim strSegment As String = ""
 
         If blnHead = False Then
             '將segment 轉成文字方便我們來parse
             '首先燈某個編碼再試著轉換
-            strT = System.Text.Encoding.Default.GetString(bytsSeg)
+            strSegment = System.Text.Encoding.Default.GetString(bytsSeg)
 
             '取出segment的header部份
-            K = strT.IndexOf(vbLf + vbLf)
+            K = strSegment.IndexOf(vbLf + vbLf)
             If K < 0 Then K = 0
-            strHead = strT.Substring(0, K)
+            strHead = strSegment.Substring(0, K)
             ' Appending a line feed lets the patterns that need a trailing "\n" match the last
             ' header line. When there is no blank line, K is 0 and the header is just this line
             ' feed, so no field is found and the whole text becomes the body.
@@ -173,7 +173,7 @@ Friend Class TMailSegment
                 If mcs.Count > 0 Then
                     ' Strips line feeds, then whitespace, then quotes, so ` "utf-8"` becomes
                     ' utf-8.
-                    _Charset = mcs(0).Groups(1).Value.Trim(Chr(10)).Trim.Trim(ChrW(34))
+                    _Charset = mcs(0).Groups(1).Value.Trim(ControlChars.Lf).Trim.Trim(ControlChars.Quote)
                 End If
 
                 _Charset = Utility.DistinguishCharset(_Charset)
@@ -198,11 +198,11 @@ Friend Class TMailSegment
                     ' the charset. It is decoded again with that charset so encoded names read
                     ' correctly, and the header end is searched again because character offsets
                     ' differ between encodings.
-                    strT = Utility.TecEncoding(_Charset, bytsSeg)
+                    strSegment = Utility.TecEncoding(_Charset, bytsSeg)
 
-                    K = strT.IndexOf(vbLf + vbLf)
+                    K = strSegment.IndexOf(vbLf + vbLf)
                     If K < 0 Then K = 0
-                    strHead = strT.Substring(0, K)
+                    strHead = strSegment.Substring(0, K)
                     strHead = strHead + vbLf
                 End If
             Catch ex As Exception
@@ -248,19 +248,19 @@ Friend Class TMailSegment
                 mchKey = regKey1.Match(strHead)
                 If mchKey.Value.Trim <> "" Then
                     strKey = mchKey.Groups(1).Value
-                    strKey = strKey.Trim(";"c).Trim.Trim(Chr(34)).Trim
+                    strKey = strKey.Trim(";"c).Trim.Trim(ControlChars.Quote).Trim
                     _Name = Utility.Decode(strKey).Trim
                 Else
                     mchKey = regKey2.Match(strHead)
                     If mchKey.Value.Trim <> "" Then
                         strKey = mchKey.Groups(1).Value & String.Concat(mchKey.Groups(2).Captures.Cast(Of Capture)().Select(Function(c) c.Value)) & mchKey.Groups(4).Value
-                        strKey = strKey.Trim(";"c).Trim.Trim(Chr(34)).Trim
+                        strKey = strKey.Trim(";"c).Trim.Trim(ControlChars.Quote).Trim
                         _Name = Utility.Decode(strKey).Trim
                     Else
                         mchKey = regKey3.Match(strHead)
                         If mchKey.Value <> "" Then
                             strKey = mchKey.Groups(1).Value
-                            strKey = strKey.Trim(";"c).Trim.Trim(Chr(34)).Trim
+                            strKey = strKey.Trim(";"c).Trim.Trim(ControlChars.Quote).Trim
                             _Name = Utility.Decode(strKey).Trim
                         Else
                             '第四種 name="=?...."
@@ -274,7 +274,7 @@ Friend Class TMailSegment
                                 For X As Integer = 0 To mchKey.Groups(2).Captures.Count - 1
                                     strKey = strKey & " " & mchKey.Groups(2).Captures(X).Value.Trim()
                                 Next
-                                strKey = strKey.Trim(";"c).Trim.Trim(Chr(34)).Trim
+                                strKey = strKey.Trim(";"c).Trim.Trim(ControlChars.Quote).Trim
                                 _Name = Utility.Decode(strKey).Trim
                             End If
                         End If
@@ -285,7 +285,7 @@ Friend Class TMailSegment
                 ' Only the text before the first ";" left after decoding is kept.
                 Dim int1 As Integer = _Name.IndexOf(";")
                 If int1 > -1 Then
-                    _Name = _Name.Substring(0, int1).Trim.Trim(";"c).Trim(ChrW(34))
+                    _Name = _Name.Substring(0, int1).Trim.Trim(";"c).Trim(ControlChars.Quote)
                 End If
 
                 ' Replaces each of \ / : * ? " < > | with "_", so "a/b?.doc" becomes "a_b_.doc".
@@ -345,21 +345,21 @@ Friend Class TMailSegment
                 mchKey = regKey1.Match(strHead)
                 If mchKey.Value.Trim <> "" Then
                     strKey = mchKey.Groups(1).Value
-                    strKey = strKey.Trim(";"c).Trim.Trim(Chr(34)).Trim
+                    strKey = strKey.Trim(";"c).Trim.Trim(ControlChars.Quote).Trim
                     _FileName = Utility.Decode(strKey).Trim
                 Else
 
                     mchKey = regKey2.Match(strHead)
                     If mchKey.Value.Trim <> "" Then
                         strKey = mchKey.Groups(1).Value & String.Concat(mchKey.Groups(2).Captures.Cast(Of Capture)().Select(Function(c) c.Value)) & mchKey.Groups(4).Value
-                        strKey = strKey.Trim(";"c).Trim.Trim(Chr(34)).Trim
+                        strKey = strKey.Trim(";"c).Trim.Trim(ControlChars.Quote).Trim
                         _FileName = Utility.Decode(strKey).Trim
                     Else
 
                         mchKey = regKey3.Match(strHead)
                         If mchKey.Value <> "" Then
                             strKey = mchKey.Groups(1).Value
-                            strKey = strKey.Trim(";"c).Trim.Trim(Chr(34)).Trim
+                            strKey = strKey.Trim(";"c).Trim.Trim(ControlChars.Quote).Trim
                             _FileName = Utility.Decode(strKey).Trim
                         Else
 
@@ -371,7 +371,7 @@ Friend Class TMailSegment
                                 For X As Integer = 0 To mchKey.Groups(2).Captures.Count - 1
                                     strKey = strKey & " " & mchKey.Groups(2).Captures(X).Value.Trim()
                                 Next
-                                strKey = strKey.Trim(";"c).Trim.Trim(Chr(34)).Trim
+                                strKey = strKey.Trim(";"c).Trim.Trim(ControlChars.Quote).Trim
                                 _FileName = Utility.Decode(strKey).Trim
                             End If
                         End If
@@ -380,7 +380,7 @@ Friend Class TMailSegment
 
                 Dim int1 As Integer = _FileName.IndexOf(";")
                 If int1 > -1 Then
-                    _FileName = _FileName.Substring(0, int1).Trim.Trim(";"c).Trim(ChrW(34))
+                    _FileName = _FileName.Substring(0, int1).Trim.Trim(";"c).Trim(ControlChars.Quote)
                 End If
 
                 Dim regKey0 As New Regex("[\\\/\:\*\?""\<\>\|]", RegexOptions.IgnoreCase)
@@ -418,7 +418,7 @@ Friend Class TMailSegment
             _UseHead = True
             '將segment 轉成文字方便我們來parse
             '將bytsSeg先print成指定的charset編碼再轉成字串string
-            strT = Utility.TecEncoding(strCharset, bytsSeg)
+            strSegment = Utility.TecEncoding(strCharset, bytsSeg)
 
         End If
 
@@ -426,20 +426,20 @@ Friend Class TMailSegment
         Try
 
             If blnHead Then
-                _SegmentBody = TrimCrlf(strT.Trim)
+                _SegmentBody = TrimCrlf(strSegment.Trim)
             Else
                 'segment的header與body分別是'\n\n' 來區分,找到之後將後面內容取出
-                I = strT.IndexOf(vbLf + vbLf)
+                I = strSegment.IndexOf(vbLf + vbLf)
                 ' The header and body are separated by the first blank line, and the body starts
                 ' right after it.
                 If I <> -1 Then
-                    K = strT.Length - (I + (vbLf + vbLf).Length)
+                    K = strSegment.Length - (I + (vbLf + vbLf).Length)
                     If K < 0 Then K = 0
-                    strKey = strT.Substring(I + (vbLf + vbLf).Length, K)
+                    strKey = strSegment.Substring(I + (vbLf + vbLf).Length, K)
                     _SegmentBody = TrimCrlf(strKey) 'Body完整內容 G
                 Else
                     I = 0
-                    strKey = strT.Substring(I, strT.Length)
+                    strKey = strSegment.Substring(I, strSegment.Length)
                     _SegmentBody = TrimCrlf(strKey) 'Body完整內容 G
 
                 End If
@@ -476,9 +476,8 @@ Friend Class TMailSegment
     ''' encoding and text are passed on for decoding. Any other shape is returned unchanged.
     ''' </summary>
     Private Function funGetDecodeText(ByVal strValue As String) As String
-        Dim tempStr As String = strValue
         Dim strDecodeRes As String
-        Dim strTmps() As String = tempStr.Split("?"c)
+        Dim strTmps() As String = strValue.Split("?"c)
         If strTmps.Length = 5 Then
             strDecodeRes = Utility.DecodeMail(strTmps(1), strTmps(2), strTmps(3))
         Else
