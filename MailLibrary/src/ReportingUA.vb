@@ -28,91 +28,91 @@ Class ReportingUASM
 		' Counts every char fed so far, rejected ones included.
 		result.backTrackNum = eatNum
 		' @see comments in HeaderFieldName.handle(char)
-		If 0 = stat AndAlso Char.Parse("r") = Char.ToLower(c) Then '' headers Reporting-UA data first char
+		If 0 = stat AndAlso "r"c = Char.ToLower(c) Then '' headers Reporting-UA data first char
 			' initial state
 			result.stat = State.Accepting
 			stat = 1
 			Return
 		End If
 
-		If 1 = stat AndAlso Char.Parse("e") = Char.ToLower(c) Then
+		If 1 = stat AndAlso "e"c = Char.ToLower(c) Then
 			' rep
 			result.stat = State.Accepting
 			stat = 2
 			Return
 		End If
 
-		If 2 = stat AndAlso Char.Parse("p") = Char.ToLower(c) Then
+		If 2 = stat AndAlso "p"c = Char.ToLower(c) Then
 			' repo
 			result.stat = State.Accepting
 			stat = 3
 			Return
 		End If
 
-		If 3 = stat AndAlso Char.Parse("o") = Char.ToLower(c) Then
+		If 3 = stat AndAlso "o"c = Char.ToLower(c) Then
 			' repor
 			result.stat = State.Accepting
 			stat = 4
 			Return
 		End If
 
-		If 4 = stat AndAlso Char.Parse("r") = Char.ToLower(c) Then
+		If 4 = stat AndAlso "r"c = Char.ToLower(c) Then
 			' report
 			result.stat = State.Accepting
 			stat = 5
 			Return
 		End If
 
-		If 5 = stat AndAlso Char.Parse("t") = Char.ToLower(c) Then
+		If 5 = stat AndAlso "t"c = Char.ToLower(c) Then
 			' report
 			result.stat = State.Accepting
 			stat = 6
 			Return
 		End If
 
-		If 6 = stat AndAlso Char.Parse("i") = Char.ToLower(c) Then
+		If 6 = stat AndAlso "i"c = Char.ToLower(c) Then
 			' reporti
 			result.stat = State.Accepting
 			stat = 7
 			Return
 		End If
 
-		If 7 = stat AndAlso Char.Parse("n") = Char.ToLower(c) Then
+		If 7 = stat AndAlso "n"c = Char.ToLower(c) Then
 			' reportin
 			result.stat = State.Accepting
 			stat = 8
 			Return
 		End If
 
-		If 8 = stat AndAlso Char.Parse("g") = Char.ToLower(c) Then
+		If 8 = stat AndAlso "g"c = Char.ToLower(c) Then
 			' reporting
 			result.stat = State.Accepting
 			stat = 9
 			Return
 		End If
 
-		If 9 = stat AndAlso Char.Parse("-") = Char.ToLower(c) Then
+		If 9 = stat AndAlso "-"c = Char.ToLower(c) Then
 			' reporting-
 			result.stat = State.Accepting
 			stat = 10
 			Return
 		End If
 
-		If 10 = stat AndAlso Char.Parse("u") = Char.ToLower(c) Then
+		If 10 = stat AndAlso "u"c = Char.ToLower(c) Then
 			' reporting-u
 			result.stat = State.Accepting
 			stat = 12
 			Return
 		End If
 
-		If 12 = stat AndAlso Char.Parse("a") = Char.ToLower(c) Then
+		If 12 = stat AndAlso "a"c = Char.ToLower(c) Then
 			' reporting-ua
 			result.stat = State.Accepting
 			stat = 13
 			Return
 		End If
 
-		If 13 = stat AndAlso Char.Parse(":") = Char.ToLower(c) Then
+		If 13 = stat AndAlso ":"c = Char.ToLower(c) Then
 			' reporting-ua:
 			result.stat = State.Accepting
 			stat = 14
@@ -120,13 +120,13 @@ Class ReportingUASM
 		End If
 
 		' CR is not LF, so a CRLF line leaves a trailing CR in the value.
-		If 14 = stat AndAlso Char.Parse(vbLf) <> c Then
+		If 14 = stat AndAlso ControlChars.Lf <> c Then
 			result.stat = State.Accepting
 			sequence.Add(c)
 			Return
 		End If
 
-		If 14 = stat AndAlso Char.Parse(vbLf) = c Then
+		If 14 = stat AndAlso ControlChars.Lf = c Then
 			' maybe this is the end of the just one line
 			result.stat = State.Accepting
 			stat = 15
@@ -137,10 +137,10 @@ Class ReportingUASM
 		' leading space kept.
 		If 15 = stat Then
 			' but firstly, current char can not be \x0A
-			If Char.Parse(" ") = c OrElse Char.Parse(vbTab) = c Then
+			If " "c = c OrElse ControlChars.Tab = c Then
 				'' has spaces or indentation: unfold remove \\x0A, stay in current stat
 				result.stat = State.Accepting
-				sequence.Add(Char.Parse(vbLf))
+				sequence.Add(ControlChars.Lf)
 				sequence.Add(c)
 				stat = 14
 				Return
