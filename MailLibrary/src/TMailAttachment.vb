@@ -6,7 +6,7 @@ Public Class TMailAttachment
 	Private _strFileName As String = ""
        Private _IsInline As Boolean = False
        Private _ContentID As String = ""
-	Private _b As Byte()
+	Private _bytFileBody As Byte()
 
 	''' <summary>
 	''' Friend, so only code in this library creates attachments.
@@ -76,13 +76,13 @@ Public Class TMailAttachment
 
 		Get
 
-			Return _b
+			Return _bytFileBody
 
 		End Get
 		Set(ByVal value As Byte())
 
 			' Stores the array reference, so later changes to the caller's array show here.
-			_b = value
+			_bytFileBody = value
 
 		End Set
 
@@ -91,9 +91,9 @@ Public Class TMailAttachment
 		Get
 
 			' Gives 0 both when no body is set and when it is empty.
-			If _b IsNot Nothing AndAlso _b.Length > 0 Then
+			If _bytFileBody IsNot Nothing AndAlso _bytFileBody.Length > 0 Then
 
-				Return _b.Length
+				Return _bytFileBody.Length
 
 			Else
 

@@ -14,7 +14,7 @@ Public Class TMailInlineRes
     Private _strName As String = ""
     Private _strContentID As String = ""
     Private _IsAttachment As Boolean = False
-    Private _b As Byte()
+    Private _bytFileBody As Byte()
 
     Public Property IsAttachment() As String
         Get
@@ -43,16 +43,16 @@ Public Class TMailInlineRes
 
     Public Property FileBody() As Byte()
         Get
-            Return _b
+            Return _bytFileBody
         End Get
         Set(ByVal value As Byte())
-            _b = value
+            _bytFileBody = value
         End Set
     End Property
     Public ReadOnly Property Size() As Integer
         Get
-            If _b IsNot Nothing AndAlso _b.Length > 0 Then
-                Return _b.Length
+            If _bytFileBody IsNot Nothing AndAlso _bytFileBody.Length > 0 Then
+                Return _bytFileBody.Length
             End If
             Return 0
         End Get
