@@ -26,8 +26,8 @@ Public Class Address
     Public Sub New(address As String)
         ' Splits at the first semicolon, so "to; a@b" gives type "to" and address "a@b". Without a
         ' semicolon Substring throws.
-        Dim f = address.IndexOf(";")
-        Me.AddressType = address.Substring(0, f).Replace(vbLf, "").Trim
-        Me.AddressSpecification = address.Substring(f + 1).Replace(vbLf, "").Trim
+        Dim semicolonIndex = address.IndexOf(";")
+        Me.AddressType = address.Substring(0, semicolonIndex).Replace(vbLf, "").Trim
+        Me.AddressSpecification = address.Substring(semicolonIndex + 1).Replace(vbLf, "").Trim
     End Sub
 End Class

@@ -23,10 +23,10 @@ Public Class Disposition
     ''' <summary>
     ''' Constructs disposition by passing a string
     ''' </summary>
-    Public Sub New(dispostion As String)
+    Public Sub New(disposition As String)
         ' Expects "action/sending; type", e.g. "manual-action/MDN-sent-manually; displayed".
         ' Without a semicolon, all properties keep their defaults.
-        Dim lines = dispostion.Split(";"c)
+        Dim lines = disposition.Split(";"c)
 
         If lines.Length > 1 Then
             Dim line0 = lines(0).Split("/"c)
